@@ -2,7 +2,6 @@ Imports System.Xml
 Imports System.ComponentModel
 Imports System.Resources
 Imports System.Xml.Serialization
-Imports System.Windows.Forms.Control
 Imports System.Windows.Forms
 Imports System.ComponentModel.Design
 Imports System.IO

@@ -110,6 +110,11 @@ Public Class CForm
 
 #Region "属性"
 
+    Public Sub New(ByVal HwndParent As IntPtr, ByVal IsDialog As Boolean)
+        _HwndParent = HwndParent
+        _IsDialog = IsDialog
+    End Sub
+
     ''' <summary>
     ''' Expects _HwndParent and _IsDialog to be set first. For a non-dialog, the handle must belong
     ''' to a Windows Forms control, because Control.FromHandle is used without a null check.

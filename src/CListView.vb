@@ -25,6 +25,24 @@ Public Class CListView
     Private _SkinCheckBox As CCheckBoxImage
     Private _HwndHeader As IntPtr
 
+    ''' <summary>
+    ''' HwndMy must be the handle of a ListView control. It is switched to owner drawing, and its
+    ''' header, rows and sub-items are then drawn by the handlers below.
+    ''' </summary>
+    Public Sub New(ByVal HwndMy As IntPtr, ByVal Skin As CListViewImage, ByVal SkinCheckBox As CCheckBoxImage)
+        _HwndMy = HwndMy
+        _Skin = Skin
+        _SkinCheckBox = SkinCheckBox
+        _HwndHeader = DrawUtil.SendMessage(_HwndMy, LVM_GETHEADER, 0, 0)
+
+        Dim lv As ListView = DirectCast(Control.FromHandle(_HwndMy), ListView)
+        lv.OwnerDraw = True
+        AddHandler lv.DrawColumnHeader, AddressOf OnDrawColumnHeader
+        AddHandler lv.DrawItem, AddressOf OnDrawItem
+        AddHandler lv.DrawSubItem, AddressOf OnDrawSubItem
+        Me.AssignHandle(_HwndMy)
+    End Sub
+
 #Region "CheckBox control for LsitView Listener"
 
     Private Sub OnDrawColumnHeader(ByVal sender As Object, ByVal e As DrawListViewColumnHeaderEventArgs)

@@ -93,6 +93,12 @@ Public Class MyControlEngine
     Private trackMouseEventInfo As DrawUtil.TRACKMOUSEEVENT
     Private trakingMouse As Boolean
 
+    Public Sub New()
+        MyAdd = AddressOf Add
+        MySkinControl = AddressOf SkinControl
+        MyDoControlAdded = AddressOf DoControlAdded
+    End Sub
+
     ''' <summary>
     ''' Re-reads the skin and pushes it into every registered form and MDI child. Each form is
     ''' repainted twice: first with blnUseDefaultWndProc set, then with it cleared after the new
