@@ -42,6 +42,6 @@ Public Class CCheckBox
             e.Graphics.Clear(chk.Parent.BackColor)
         End If
         DrawImage(e.Graphics, _skin.Image, _skin.Count, Math.Min(_skin.Count, frame), _skin.stretchMargins, rect)
-        DrawText(e.Graphics, New Rectangle(size, 0, chk.ClientSize.Width - size, chk.ClientSize.Height), chk.Text, chk.Font, chk.ForeColor, sf, chk.TextAlign)
+        DrawText(e.Graphics, New Rectangle(size, 0, chk.ClientSize.Width - size, size), chk.Text, chk.Font, chk.ForeColor, sf, chk.TextAlign)
     End Sub
 End Class

@@ -125,12 +125,21 @@ Public Class CForm
         If Not _IsDialog Then
             With Control.FromHandle(_HwndParent)
                 AddHandler .BackColorChanged, AddressOf OnBackColorChanged
+                AddHandler .HandleDestroyed, AddressOf OnHandleDestroyed
                 .BackColor = StyleColor.WindowBKColor
             End With
         End If
         Me.AssignHandle(_HwndParent)
 
         InvalidWindow(_HwndParent)
+    End Sub
+
+    ''' <summary>
+    ''' Lets the window go with its control, as Windows does at WM_NCDESTROY. Mono does not, and a
+    ''' message reaching WndProc after the control has let go fails in Control.FromHandle.
+    ''' </summary>
+    Private Sub OnHandleDestroyed(ByVal sender As Object, ByVal e As System.EventArgs)
+        Me.ReleaseHandle()
     End Sub
 
     ''' <summary>
@@ -1120,12 +1129,14 @@ Public Class CForm
 
             Dim cs As NCCALCSIZE_PARAMS = DirectCast(Marshal.PtrToStructure(m.LParam, GetType(NCCALCSIZE_PARAMS)), NCCALCSIZE_PARAMS)
 
-            Dim p As WINDOWPOS = DirectCast(Marshal.PtrToStructure(cs.lppos, GetType(WINDOWPOS)), WINDOWPOS)
-
             ' Making the proposed client rectangle equal to the whole window rectangle leaves no
             ' system frame, and PaintNonClientArea paints the skinned caption and borders instead.
             ' For example, a window at (100, 50) sized 800 x 600 gets rect0 = (100, 50, 900, 650).
-            cs.rect0 = Me.calculateframesize(p.x, p.y, p.cx, p.cy)
+            ' Mono passes no WINDOWPOS; rect0 then already holds the proposed window rectangle.
+            If cs.lppos <> IntPtr.Zero Then
+                Dim p As WINDOWPOS = DirectCast(Marshal.PtrToStructure(cs.lppos, GetType(WINDOWPOS)), WINDOWPOS)
+                cs.rect0 = Me.calculateframesize(p.x, p.y, p.cx, p.cy)
+            End If
             ' rect1 carries the same rectangle, so the new client area and the first valid
             ' rectangle both cover the full window.
             cs.rect1 = cs.rect0
