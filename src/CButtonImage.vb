@@ -1,5 +1,6 @@
 ''' <summary>
-''' Skin strip read from the skin file; see CSkinStrip.
+''' Push button strip: frame 1 normal, 2 under the cursor, 3 pressed, 4 disabled. Menus and tool
+''' strips use it too.
 ''' </summary>
 Public Class CButtonImage
     Inherits CSkinStrip

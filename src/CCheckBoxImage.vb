@@ -1,5 +1,6 @@
 ''' <summary>
-''' Skin strip read from the skin file; see CSkinStrip.
+''' Check box strip: frames 1 to 4 unchecked and 5 to 8 checked, each normal, under the cursor,
+''' pressed, disabled.
 ''' </summary>
 Public Class CCheckBoxImage
     Inherits CSkinStrip

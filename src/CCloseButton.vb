@@ -1,5 +1,5 @@
 ''' <summary>
-''' Skin strip read from the skin file; see CSkinStrip.
+''' Caption close button strip: frame 1 normal, 2 under the cursor, 4 pressed.
 ''' </summary>
 Public Class CCloseButton
     Inherits CSkinStrip

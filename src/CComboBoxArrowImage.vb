@@ -1,5 +1,5 @@
 ''' <summary>
-''' Skin strip read from the skin file; see CSkinStrip.
+''' Combo box drop-down button strip, in the frame order of CComboBoxImage.
 ''' </summary>
 Public Class CComboBoxArrowImage
     Inherits CSkinStrip

@@ -1,5 +1,6 @@
 ''' <summary>
-''' Skin strip read from the skin file; see CSkinStrip.
+''' Combo box body strip, also behind the NumericUpDown buttons: frame 1 disabled, 2 pressed, 3
+''' under the cursor, 4 normal.
 ''' </summary>
 Public Class CComboBoxImage
     Inherits CSkinStrip

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Skin strip read from the skin file; see CSkinStrip.
+''' Date picker body strip, in the frame order of CComboBoxImage.
 ''' </summary>
 Public Class CDateTimePickerImage
     Inherits CSkinStrip

@@ -34,9 +34,9 @@ Public Class CWin32CBTHook
     Public Class CbtEventArgs
         Inherits EventArgs
 
-        Public ReadOnly Handle As IntPtr
-        Public ReadOnly ClassName As String
-        Public ReadOnly IsDialogWindow As Boolean
+        Public ReadOnly Property Handle As IntPtr
+        Public ReadOnly Property ClassName As String
+        Public ReadOnly Property IsDialogWindow As Boolean
 
         Public Sub New(ByVal hwnd As IntPtr, ByVal className As String)
             Me.Handle = hwnd

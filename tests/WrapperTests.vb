@@ -76,6 +76,37 @@ Public Class WrapperTests
     End Sub
 
     <Fact>
+    Public Sub TheOtherWrappersPaintFromTheirStrips()
+        Using f As Form = ShownForm()
+            Dim combo As New ComboBox With {.Location = New Point(10, 40), .Width = 120, .DropDownStyle = ComboBoxStyle.DropDownList}
+            Dim picker As New DateTimePicker With {.Location = New Point(10, 70), .Width = 160}
+            Dim list As New CheckedListBox With {.Location = New Point(10, 100), .Size = New Size(100, 40)}
+            list.Items.Add("checked", True)
+            Dim lv As New ListView With {.Location = New Point(200, 40), .Size = New Size(150, 80), .View = System.Windows.Forms.View.Details, .CheckBoxes = True}
+            lv.Columns.Add("Column", 100)
+            lv.Items.Add("item").Checked = True
+            Dim grid As New DataGridView With {.Location = New Point(200, 140), .Size = New Size(150, 80)}
+            grid.Columns.Add("a", "A")
+            f.Controls.AddRange(New Control() {combo, picker, list, lv, grid})
+            Cursor.Position = New Point(0, 0)
+            Dim engine As MyControlEngine.MyControlEngine = SkinnedEngine()
+            engine.SkinForm(f.Handle)
+            Pump()
+
+            Dim onScreen = Function(c As Control, x As Integer, y As Integer) ScreenPixel(c.PointToScreen(New Point(x, y)).X, c.PointToScreen(New Point(x, y)).Y)
+            ' Normal state is frame 4 for the combo box and date picker strips.
+            SameColor(FrameColor(engine.ComboBoxImage.Image, 4, 4), onScreen(combo, 2, combo.Height \ 2))
+            SameColor(FrameColor(engine.ComboBoxArrowImage.Image, 4, 4), onScreen(combo, combo.Width - 10, combo.Height \ 2))
+            SameColor(FrameColor(engine.DateTimePickerArrowImage.Image, 4, 4), onScreen(picker, picker.Width - 10, picker.Height \ 2))
+            Dim item As Rectangle = list.GetItemRectangle(0)
+            SameColor(FrameColor(engine.CheckBoxImage.Image, 8, 5), onScreen(list, item.Left + 6, item.Top + item.Height \ 2))
+            Dim row As Rectangle = lv.GetItemRect(0)
+            SameColor(FrameColor(engine.CheckBoxImage.Image, 8, 5), onScreen(lv, row.Left + 10, row.Top + 7))
+            SameColor(FrameColor(engine.ListViewImage.Image, 4, 1), Painted(grid).GetPixel(grid.RowHeadersWidth + 10, grid.ColumnHeadersHeight \ 2))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ASkinnedMenuStripPaintsItsItemsFromTheButtonStrip()
         Using f As Form = ShownForm()
             Dim menu As New MenuStrip With {.Dock = DockStyle.None, .AutoSize = False, .Location = New Point(0, 40), .Size = New Size(300, 24)}

@@ -28,7 +28,6 @@ extern int GdipDisposeImage(GpBitmap *image);
 #define UnitPixel 2
 #define RDW_FRAME 0x400
 #define WH_CBT 5
-#define MAX_DCS 64
 #define MAX_NAMES 256
 
 typedef struct { int left, top, right, bottom; } RECT;
@@ -38,7 +37,8 @@ typedef intptr_t (*HOOKPROC)(int code, intptr_t wParam, intptr_t lParam);
 typedef struct { GpGraphics *g; Window window; GpBitmap *bitmap; } DC;
 
 static Display *dpy;
-static DC dcs[MAX_DCS];
+static DC *dcs;
+static int dc_count;
 static HOOKPROC cbt_hook;
 static struct { Window window; char name[64]; } names[MAX_NAMES];
 static int name_count;
@@ -50,25 +50,36 @@ static Display *display(void)
     return dpy;
 }
 
-static DC *find_dc(GpGraphics *g)
+/* The DC of graphics g; g NULL finds a free slot. */
+static DC *slot(GpGraphics *g)
 {
-    for (int i = 0; i < MAX_DCS; i++)
-        if (g && dcs[i].g == g)
+    for (int i = 0; i < dc_count; i++)
+        if (dcs[i].g == g)
             return &dcs[i];
     return NULL;
 }
 
+static DC *find_dc(GpGraphics *g)
+{
+    return g ? slot(g) : NULL;
+}
+
+/* Kept until released, as Windows keeps them: callers that never release a DC only use memory. */
 static DC *add_dc(GpGraphics *g, Window window, GpBitmap *bitmap)
 {
-    DC *dc = NULL;
-    for (int i = 0; i < MAX_DCS && !dc; i++)
-        if (!dcs[i].g)
-            dc = &dcs[i];
-    if (dc) {
-        dc->g = g;
-        dc->window = window;
-        dc->bitmap = bitmap;
+    DC *dc = slot(NULL);
+    if (!dc) {
+        DC *grown = realloc(dcs, (dc_count + 16) * sizeof *dcs);
+        if (!grown)
+            return NULL;
+        memset(grown + dc_count, 0, 16 * sizeof *dcs);
+        dcs = grown;
+        dc = &dcs[dc_count];
+        dc_count += 16;
     }
+    dc->g = g;
+    dc->window = window;
+    dc->bitmap = bitmap;
     return dc;
 }
 
