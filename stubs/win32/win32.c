@@ -300,8 +300,8 @@ intptr_t SendMessage(intptr_t window, int msg, intptr_t wParam, intptr_t lParam)
 int PostMessage(intptr_t window, int msg, intptr_t wParam, intptr_t lParam) { return 0; }
 intptr_t DefWindowProc(intptr_t window, int msg, intptr_t wParam, intptr_t lParam) { return 0; }
 int PeekMessage(void *msg, intptr_t window, int first, int last, int remove) { return 0; }
-intptr_t SetTimer(intptr_t window, intptr_t id, int elapse, void *proc) { return id; }
-int KillTimer(intptr_t window, intptr_t id) { return 1; }
+intptr_t SetTimer(intptr_t window, int id, int elapse, void *proc) { return id; }
+int KillTimer(intptr_t window, int id) { return 1; }
 int TrackMouseEvent(void *track) { return 1; }
 short GetKeyState(int key) { return 0; }
 int IsWindowEnabled(intptr_t window) { return 1; }
