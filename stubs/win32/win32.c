@@ -1,11 +1,14 @@
 /*
  * Stand-in for the user32.dll and gdi32.dll functions that the engine declares, for running it
  * under Mono on X11, where Windows' DLLs are not to be had. It is not Windows: a window handle is
- * the control's X window (as under Mono's X11 driver), a device context is a libgdiplus
- * GpGraphics (what Mono's Graphics.FromHdc takes), and no window message is ever delivered.
+ * the control's client X window (as under Mono's X11 driver), whose X parent is the whole window,
+ * frame included; a device context is a libgdiplus GpGraphics (what Mono's Graphics.FromHdc
+ * takes), and no window message is ever delivered.
  *
- * Real: window rectangles, window and memory device contexts, BitBlt from a memory DC to a
- * window, and RedrawWindow/UpdateWindow, which ask X for an exposure so Mono repaints.
+ * Real: window rectangles and DCX_WINDOW device contexts of the whole window, GetDC on the client
+ * window, memory device contexts, BitBlt from a memory DC to a window, GetWindowText (the whole
+ * window's WM_NAME, where Mono keeps a control's Text), and RedrawWindow/UpdateWindow, which ask X
+ * for an exposure so Mono repaints.
  * Hooks are kept and dropped as Windows would, but only CallCbtHook (this file's own export)
  * calls them: it plays Windows' part for tests. Everything else gives a neutral answer.
  */
@@ -27,6 +30,7 @@ extern int GdipDisposeImage(GpBitmap *image);
 #define PixelFormat32bppARGB 0x26200A
 #define UnitPixel 2
 #define RDW_FRAME 0x400
+#define DCX_WINDOW 0x1
 #define WH_CBT 5
 #define MAX_NAMES 256
 
@@ -85,12 +89,25 @@ static DC *add_dc(GpGraphics *g, Window window, GpBitmap *bitmap)
 
 /* ---- window rectangles ---- */
 
-int GetWindowRect(Window window, RECT *rect)
+/* The whole window, frame included, of a control's client window: its X parent, unless that is the root. */
+static Window whole_window(Window window)
+{
+    Window root, parent = 0, *children = NULL;
+    unsigned int count;
+    if (!XQueryTree(dpy, window, &root, &parent, &children, &count))
+        return window;
+    if (children)
+        XFree(children);
+    return parent && parent != root ? parent : window;
+}
+
+/* The rectangle of an X window in screen coordinates. */
+static int window_rect(Window window, RECT *rect)
 {
     Window root, child;
     int x, y;
     unsigned int w, h, border, depth;
-    if (!window || !display() || !XGetGeometry(dpy, window, &root, &x, &y, &w, &h, &border, &depth))
+    if (!XGetGeometry(dpy, window, &root, &x, &y, &w, &h, &border, &depth))
         return 0;
     if (!XTranslateCoordinates(dpy, window, root, 0, 0, &x, &y, &child))
         return 0;
@@ -99,6 +116,13 @@ int GetWindowRect(Window window, RECT *rect)
     rect->right = x + (int)w;
     rect->bottom = y + (int)h;
     return 1;
+}
+
+int GetWindowRect(Window window, RECT *rect)
+{
+    if (!window || !display())
+        return 0;
+    return window_rect(whole_window(window), rect);
 }
 
 int OffsetRect(RECT *rect, int dx, int dy)
@@ -130,6 +154,8 @@ GpGraphics *GetDC(Window window)
 
 GpGraphics *GetDCEx(Window window, intptr_t clip, int flags)
 {
+    if ((flags & DCX_WINDOW) && window && display())
+        window = whole_window(window);
     return GetDC(window);
 }
 
@@ -152,7 +178,7 @@ GpGraphics *CreateCompatibleDC(GpGraphics *g)
     GpBitmap *bitmap = NULL;
     GpGraphics *mem = NULL;
     if (source && source->window)
-        GetWindowRect(source->window, &r);
+        window_rect(source->window, &r);
     if (GdipCreateBitmapFromScan0(r.right - r.left, r.bottom - r.top, 0, PixelFormat32bppARGB, NULL, &bitmap) != 0)
         return NULL;
     if (GdipGetImageGraphicsContext(bitmap, &mem) != 0 || !add_dc(mem, 0, bitmap)) {
@@ -222,17 +248,11 @@ static void expose(Window window)
 
 int RedrawWindow(Window window, RECT *update, intptr_t region, unsigned int flags)
 {
-    Window root, parent, *children = NULL;
-    unsigned int count;
     if (!window || !display())
         return 0;
     expose(window);
-    if ((flags & RDW_FRAME) && XQueryTree(dpy, window, &root, &parent, &children, &count)) {
-        if (parent && parent != root)
-            expose(parent);
-        if (children)
-            XFree(children);
-    }
+    if ((flags & RDW_FRAME) && whole_window(window) != window)
+        expose(whole_window(window));
     XFlush(dpy);
     return 1;
 }
@@ -309,11 +329,19 @@ int IsZoomed(intptr_t window) { return 0; }
 int GetWindowLong(intptr_t window, int index) { return 0; }
 int GetScrollBarInfo(intptr_t window, int object, void *info) { return 0; }
 
-int GetWindowText(intptr_t window, char *buffer, int size)
+/* The WM_NAME of the whole window, where Mono keeps each control's Text. */
+int GetWindowText(Window window, char *buffer, int size)
 {
-    if (size > 0)
-        buffer[0] = '\0';
-    return 0;
+    char *name = NULL;
+    if (size < 1)
+        return 0;
+    buffer[0] = '\0';
+    if (window && display() && XFetchName(dpy, whole_window(window), &name) && name) {
+        strncpy(buffer, name, size - 1);
+        buffer[size - 1] = '\0';
+        XFree(name);
+    }
+    return (int)strlen(buffer);
 }
 
 /* Windows' default scroll bar sizes. */
