@@ -248,11 +248,12 @@ static void expose(Window window)
 
 int RedrawWindow(Window window, RECT *update, intptr_t region, unsigned int flags)
 {
+    Window whole;
     if (!window || !display())
         return 0;
     expose(window);
-    if ((flags & RDW_FRAME) && whole_window(window) != window)
-        expose(whole_window(window));
+    if ((flags & RDW_FRAME) && (whole = whole_window(window)) != window)
+        expose(whole);
     XFlush(dpy);
     return 1;
 }
