@@ -286,18 +286,22 @@ intptr_t CallNextHookEx(intptr_t hook, int code, intptr_t wParam, intptr_t lPara
     return 0;
 }
 
+/* Copies text into a caller's buffer of size bytes (size >= 1), cut to fit, as Windows does; its length. */
+static int copy_text(char *buffer, int size, const char *text)
+{
+    strncpy(buffer, text, size - 1);
+    buffer[size - 1] = '\0';
+    return (int)strlen(buffer);
+}
+
 int GetClassName(Window window, char *buffer, int size)
 {
     if (size < 1)
         return 0;
-    buffer[0] = '\0';
     for (int i = 0; i < name_count; i++)
-        if (names[i].window == window) {
-            strncpy(buffer, names[i].name, size - 1);
-            buffer[size - 1] = '\0';
-            break;
-        }
-    return (int)strlen(buffer);
+        if (names[i].window == window)
+            return copy_text(buffer, size, names[i].name);
+    return copy_text(buffer, size, "");
 }
 
 /* Windows' part: records the window's class name, then calls the WH_CBT procedure if one is set. */
@@ -334,15 +338,14 @@ int GetScrollBarInfo(intptr_t window, int object, void *info) { return 0; }
 int GetWindowText(Window window, char *buffer, int size)
 {
     char *name = NULL;
+    int length;
     if (size < 1)
         return 0;
-    buffer[0] = '\0';
-    if (window && display() && XFetchName(dpy, whole_window(window), &name) && name) {
-        strncpy(buffer, name, size - 1);
-        buffer[size - 1] = '\0';
-        XFree(name);
-    }
-    return (int)strlen(buffer);
+    if (!window || !display() || !XFetchName(dpy, whole_window(window), &name) || !name)
+        return copy_text(buffer, size, "");
+    length = copy_text(buffer, size, name);
+    XFree(name);
+    return length;
 }
 
 /* Windows' default scroll bar sizes. */
