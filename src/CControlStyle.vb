@@ -17,11 +17,7 @@ Imports System.Drawing
 Public Class CFrameLeft
 
     Private _stretchMargins As Padding
-    ''' <summary>
-    ''' Shared, so every CFrameLeft instance reads and writes this one image. Constructing or
-    ''' loading any instance replaces the image seen by all the others.
-    ''' </summary>
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Dim intCount As Integer
 
     ''' <summary>
@@ -34,8 +30,7 @@ Public Class CFrameLeft
     End Sub
 
     ''' <summary>
-    ''' XmlSerializer needs a public parameterless constructor. This one leaves the shared image as
-    ''' it is.
+    ''' XmlSerializer needs a public parameterless constructor. This one leaves the image empty.
     ''' </summary>
     Public Sub New()
     End Sub
@@ -178,10 +173,7 @@ End Class
 Public Class CFrameRight
 
     Private _stretchMargins As Padding
-    ''' <summary>
-    ''' Shared across all CFrameRight instances, as in CFrameLeft.
-    ''' </summary>
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Dim intCount As Integer
 
     Public Sub New(ByVal m_img As System.Drawing.Image, ByVal m_stretchMargins As System.Windows.Forms.Padding)
@@ -308,10 +300,7 @@ End Class
 Public Class CFrameCaption
 
     Private _stretchMargins As Padding
-    ''' <summary>
-    ''' Shared across all CFrameCaption instances, as in CFrameLeft.
-    ''' </summary>
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Dim intCount As Integer
 
     Public Sub New(ByVal m_img As System.Drawing.Image, ByVal m_stretchMargins As System.Windows.Forms.Padding)
@@ -435,10 +424,7 @@ End Class
 Public Class CFrameBottom
 
     Private _stretchMargins As Padding
-    ''' <summary>
-    ''' Shared across all CFrameBottom instances, as in CFrameLeft.
-    ''' </summary>
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Dim intCount As Integer
 
     Public Sub New(ByVal m_img As System.Drawing.Image, ByVal m_stretchMargins As System.Windows.Forms.Padding)

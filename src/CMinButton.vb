@@ -3,12 +3,11 @@ Imports System.Xml.Serialization
 Imports System.Drawing.Imaging
 Imports System.Data.SqlTypes
 ''' <summary>
-''' Image settings saved to XML through string and byte-array surrogate properties. The bitmap is
-''' Shared, so every instance sees the last one set.
+''' Image settings saved to XML through string and byte-array surrogate properties.
 ''' </summary>
 Public Class CMinButton
     Private _stretchMargins As Padding
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Private intCount As Integer
 
     ''' <summary>

@@ -4,12 +4,11 @@ Imports System.Drawing.Imaging
 Imports System.Data.SqlTypes
 
 ''' <summary>
-''' Image settings saved to XML through surrogate properties. The bitmap is Shared, so loading or
-''' constructing any instance replaces it for all.
+''' Image settings saved to XML through surrogate properties.
 ''' </summary>
 Public Class CNumericSpinDownImage
     Private _stretchMargins As Padding
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Private intCount As Integer
 
     ''' <summary>

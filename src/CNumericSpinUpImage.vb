@@ -6,11 +6,7 @@ Imports System.Xml.Serialization
 ''' surrogate properties carry them through XmlSerializer.
 ''' </summary>
 Public Class CNumericSpinUpImage
-    ''' <summary>
-    ''' Shared, so every instance reads and writes one bitmap. The last constructor call or Image
-    ''' assignment wins for all instances, and serialization writes that bitmap.
-    ''' </summary>
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Private _stretchMargins As Padding
     ''' <summary>
     ''' 构造

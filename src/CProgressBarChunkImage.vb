@@ -6,11 +6,7 @@ Imports System.Xml.Serialization
 ''' used for XML.
 ''' </summary>
 Public Class CProgressBarChunkImage
-    ''' <summary>
-    ''' Shared, so all chunk definitions use one bitmap. Building or setting a second one replaces
-    ''' the image for the first.
-    ''' </summary>
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Private _stretchMargins As Padding
     ''' <summary>
     ''' 构造

@@ -6,11 +6,7 @@ Imports System.Xml.Serialization
 ''' image, stretch margins and Count.
 ''' </summary>
 Public Class CProgressBarImage
- ''' <summary>
- ''' Shared, so every CProgressBarImage returns the same bitmap. The most recent constructor call or
- ''' Image assignment decides it.
- ''' </summary>
- Private Shared _image As Bitmap
+ Private _image As Bitmap
     Private _stretchMargins As Padding
     ''' <summary>
     ''' 构造

@@ -97,11 +97,7 @@ Public Class CRestoreButton
             End If
         End Set
     End Property
-    ''' <summary>
-    ''' The field is Shared, so every instance of this class reads and writes one image; the last
-    ''' one set or loaded wins.
-    ''' </summary>
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
 
     <Browsable(False)> _
     <EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> _

@@ -96,11 +96,7 @@ Public Class CScrollArrowImage
             End If
         End Set
     End Property
-    ''' <summary>
-    ''' The field is Shared, so every instance of this class reads and writes one image; the last
-    ''' one set or loaded wins.
-    ''' </summary>
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
 
     <Browsable(False)> _
     <EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> _

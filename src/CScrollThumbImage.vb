@@ -6,11 +6,7 @@ Imports System.ComponentModel
 ''' the typed properties are XmlIgnore.
 ''' </summary>
 Public Class CScrollThumbImage
-    ''' <summary>
-    ''' Shared: all instances use this one bitmap. Setting Image, or constructing with an image,
-    ''' changes it for every instance of this class.
-    ''' </summary>
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Private intCount As Integer
     Private _stretchMargins As Padding
 

@@ -7,11 +7,7 @@ Imports System.Xml.Serialization
 ''' </summary>
 Public Class CScrollTrackImage
 
-    ''' <summary>
-    ''' Shared: all instances use this one bitmap. Setting Image, or constructing with an image,
-    ''' changes it for every instance of this class.
-    ''' </summary>
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Private intCount As Integer
     Private _stretchMargins As Padding
 

@@ -4,11 +4,10 @@ Imports System.Xml.Serialization
 ''' <summary>
 ''' What the button, check box, combo box, date picker and close button strips share with their
 ''' siblings such as CMinButton: Image, Count and stretchMargins, saved to XML through the
-''' surrogate properties. As in the siblings the bitmap is Shared, one per derived class, so every
-''' instance of a class sees the last one set or loaded.
+''' surrogate properties.
 ''' </summary>
 Public MustInherit Class CSkinStrip
-    Private Shared ReadOnly _images As New Dictionary(Of Type, Bitmap)
+    Private _image As Bitmap
     Private _stretchMargins As Padding
     Private intCount As Integer
 
@@ -83,12 +82,10 @@ Public MustInherit Class CSkinStrip
     <XmlIgnore()> _
     Public Property Image() As Bitmap
         Get
-            Dim img As Bitmap = Nothing
-            _images.TryGetValue(Me.GetType(), img)
-            Return img
+            Return _image
         End Get
         Set(ByVal value As Bitmap)
-            _images(Me.GetType()) = value
+            _image = value
         End Set
     End Property
 

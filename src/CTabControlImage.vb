@@ -3,7 +3,7 @@ Imports System.Xml.Serialization
 
 
 Public Class CTabControlImage
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Private intCount As Integer
     Private _stretchMargins As Padding
 

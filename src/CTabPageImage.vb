@@ -5,7 +5,7 @@ Imports System.Windows.Forms
 
 Public Class CTabPageImage
 
-    Private Shared _image As Bitmap
+    Private _image As Bitmap
     Private intCount As Integer
     Private _stretchMargins As Padding
 

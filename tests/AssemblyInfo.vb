@@ -1,2 +1,2 @@
-' Windows Forms state (the shared skin bitmaps, the window hook) is process-wide.
+' Windows Forms state (the window hook, the forms on screen) is process-wide.
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>

@@ -16,7 +16,9 @@ Public Class HookTests
             button.Refresh()
             Pump()
             Dim centre As Point = button.PointToScreen(New Point(40, 15))
-            SameColor(FrameColor(New CButtonImage().Image, 4, 1), ScreenPixel(centre.X, centre.Y))
+            Dim skin As New MyControlEngine.MyControlEngine With {.SkinFile = SkinPath}
+            skin.LoadSkinImage()
+            SameColor(FrameColor(skin.ButtonImage.Image, 4, 1), ScreenPixel(centre.X, centre.Y))
 
             engine.EndEngine()
             engine.EndEngine()

@@ -50,6 +50,13 @@ Public Class SkinDataTests
             SameColor(Color.FromArgb(255, 10, 20, 30), back.Image.GetPixel(3, 1))
 
             Assert.Equal(0, FromXml(Of CCheckBoxImage)("<CCheckBoxImage />").Count)
+
+            For Each name As String In ImageNames
+                Dim t As Type = GetType(MyControlEngine.MyControlEngine).GetProperty(name).PropertyType
+                Dim first As Object = Activator.CreateInstance(t, bmp, Padding.Empty)
+                Activator.CreateInstance(t, New Bitmap(2, 2), Padding.Empty)
+                Assert.True(first.Image Is bmp, name)
+            Next
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
