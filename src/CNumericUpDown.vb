@@ -35,6 +35,7 @@ Public Class CNumericUpDown
         _HwndMy = HwndMy
         _NumericSpinDownImage = NSDImage
         _NumericSpinUpImage = NSUImage
+        _ComboBoxImage = ComboBoxImage
 
         ' Handlers go only to children whose runtime type name matches "UpDownButtons", ignoring
         ' case. If no child list comes back, nothing is hooked.
@@ -81,8 +82,6 @@ Public Class CNumericUpDown
         _NumericSpinDownImage = New CNumericSpinDownImage(imgDown, _ComboBoxArrowImage.stretchMargins)
         _NumericSpinDownImage.Count = _ComboBoxArrowImage.Count
 
-        ' CNumericSpinUpImage keeps its bitmap in a Shared field, so this replaces the up-arrow
-        ' image for every instance of that class.
         _NumericSpinUpImage = New CNumericSpinUpImage(imgUp, _ComboBoxArrowImage.stretchMargins)
         _NumericSpinUpImage.Count = _ComboBoxArrowImage.Count
 
@@ -138,16 +137,15 @@ Public Class CNumericUpDown
     End Sub
     ''' <summary>
     ''' The client area is split into a top half R1 for up and a bottom half R2 for down. Height 20
-    ''' gives R1 at Y 0 and R2 at Y 10, each 10 high. With Height 21, 10.5 rounds to even, so both
-    ''' become 10 and the last row falls in neither half.
+    ''' gives R1 at Y 0 and R2 at Y 10, each 10 high. With Height 21, R2 takes the odd row.
     ''' </summary>
     Private Sub Btn_Paint(ByVal sender As Object, ByVal e As PaintEventArgs)
         Dim ctl As Control = CType(sender, Control)
         Dim _MousePoint As Point
         Dim rect As DrawUtil.RECT
         Dim _Rec = ctl.ClientRectangle
-        Dim R1 As New Rectangle(_Rec.X, _Rec.Y, _Rec.Width, _Rec.Height / 2)
-        Dim R2 As New Rectangle(_Rec.X, _Rec.Y + (_Rec.Height / 2), _Rec.Width, _Rec.Height / 2)
+        Dim R1 As New Rectangle(_Rec.X, _Rec.Y, _Rec.Width, _Rec.Height \ 2)
+        Dim R2 As New Rectangle(_Rec.X, _Rec.Y + (_Rec.Height \ 2), _Rec.Width, _Rec.Height - _Rec.Height \ 2)
 
         '获取鼠标相对于窗体坐标
         _MousePoint = Cursor.Position

@@ -97,7 +97,9 @@ Public Class CRadioButton
             End If
         End If
 
-        ' The text starts just right of the glyph box and keeps its top and height.
-        DrawText(e.Graphics, New Rectangle(rect.X + SystemInformation.MenuCheckSize.Width, rect.Y, rect.Width - SystemInformation.MenuCheckSize.Width, rect.Height), btn.Text, btn.Font, btn.ForeColor, sf, btn.TextAlign)
+        ' The text runs from just right of the glyph box to the client's right edge, with the box's top
+        ' and height.
+        DrawText(e.Graphics, New Rectangle(rect.X + SystemInformation.MenuCheckSize.Width, rect.Y, btn.ClientSize.Width - SystemInformation.MenuCheckSize.Width, rect.Height), btn.Text, btn.Font, btn.ForeColor, sf, btn.TextAlign)
+        sf.Dispose()
     End Sub
 End Class

@@ -45,7 +45,7 @@ Public Class WrapperTests
         Using f As Form = ShownForm()
             Dim btn As New Button With {.Location = New Point(10, 40), .Size = New Size(80, 30)}
             Dim chk As New CheckBox With {.Location = New Point(10, 80), .Checked = True}
-            Dim radio As New RadioButton With {.Location = New Point(10, 110)}
+            Dim radio As New RadioButton With {.Location = New Point(10, 110), .Text = "Radio", .TextAlign = ContentAlignment.MiddleRight}
             f.Controls.AddRange(New Control() {btn, chk, radio})
             Dim engine As MyControlEngine.MyControlEngine = SkinnedEngine()
             engine.SkinForm(f.Handle)
@@ -72,6 +72,9 @@ Public Class WrapperTests
             SameColor(FrameColor(radios.Image, 8, 2), Painted(radio).GetPixel(5, 5))
             radio.Checked = True
             SameColor(FrameColor(radios.Image, 8, 6), Painted(radio).GetPixel(5, 5))
+            ' The black label is drawn against the right edge.
+            Dim shot As Bitmap = Painted(radio)
+            Assert.True(Enumerable.Range(shot.Width - 20, 20).Any(Function(x) Enumerable.Range(0, shot.Height).Any(Function(y) shot.GetPixel(x, y).GetBrightness() < 0.2)))
         End Using
     End Sub
 
