@@ -759,7 +759,7 @@ Public Class CForm
                 args.Handled = True
                 Return
             Case HTMINBUTTON
-                If DepressButton(ThisCaptionButton.MaxButton) Then
+                If DepressButton(ThisCaptionButton.MinButton) Then
                     SendMessage(Me.Handle, WM_SYSCOMMAND, SC_MINIMIZE, IntPtr.Zero)
                 End If
                 args.Handled = True
@@ -868,9 +868,12 @@ Public Class CForm
 
                             DrawButton(btn, CForm.ThisCaptionButtonState.normal)
 
-                            ' The release point is in screen coordinates and is converted to
-                            ' window coordinates to match the rec* rectangles.
-                            Dim pt As Point = ScreenToWindow(New Point(msg.LParam.ToInt32()))
+                            ' The release point is in client coordinates of the window the
+                            ' message went to, and is converted to window coordinates to match
+                            ' the rec* rectangles.
+                            Dim pt As Point = New Point(msg.LParam.ToInt32())
+                            ClientToScreen(msg.HWnd, pt)
+                            pt = ScreenToWindow(pt)
 
                             Select Case btn
                                 Case ThisCaptionButton.CloseButton
@@ -887,7 +890,9 @@ Public Class CForm
 
                         Case WM_MOUSEMOVE
 
-                            Dim pt As Point = ScreenToWindow(New Point(msg.LParam.ToInt32()))
+                            Dim pt As Point = New Point(msg.LParam.ToInt32())
+                            ClientToScreen(msg.HWnd, pt)
+                            pt = ScreenToWindow(pt)
 
                             Select Case btn
                                 Case ThisCaptionButton.CloseButton

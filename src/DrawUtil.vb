@@ -213,6 +213,10 @@ Public Module DrawUtil
     End Function
 
     <DllImport("user32.dll")> _
+    Public Function ClientToScreen(ByVal hWnd As IntPtr, ByRef lpPoint As Point) As Boolean
+    End Function
+
+    <DllImport("user32.dll")> _
     Public Function OffsetRect(ByRef lprc As RECT, ByVal dx As Integer, ByVal dy As Integer) As Boolean
     End Function
 

@@ -10,7 +10,7 @@ Public Class Form3
 
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
 
-        If (m.Msg = 544) Or (m.LParam.ToInt32 = 544) Or (m.WParam.ToInt32 = 544) Then
+        If (m.Msg = 544) Or (m.LParam.ToInt64 = 544) Or (m.WParam.ToInt64 = 544) Then
             MsgBox("detected")
         End If
         ' Base handling runs even after the alert, so no message is swallowed.

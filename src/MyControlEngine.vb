@@ -2233,7 +2233,7 @@ Public Class MyControlEngine
                 args.Handled = True
                 Exit Select
             Case 8 ' HTMINBUTTON
-                If Me.DepressButton(ThisCaptionButton.MaxButton) Then
+                If Me.DepressButton(ThisCaptionButton.MinButton) Then
                     DrawUtil.SendMessage(Me.Handle, &H112, 61472, 0) ' WM_SYSCOMMAND, SC_MINIMIZE
                 End If
 
@@ -2332,7 +2332,10 @@ Public Class MyControlEngine
                         Me.DrawButton(btn, ThisCaptionButtonState.normal)
                         mouseUp = True
 
-                        Dim pointLastClick As Point = Me.ScreenToWindow(New Point(msg.LParam.ToInt32))
+                        ' The message carries client coordinates of the window it went to.
+                        Dim pointLastClick As Point = New Point(msg.LParam.ToInt32)
+                        DrawUtil.ClientToScreen(msg.HWnd, pointLastClick)
+                        pointLastClick = Me.ScreenToWindow(pointLastClick)
                         Select Case btn
                             Case ThisCaptionButton.CloseButton
                                 mouseOver = Me.recCls.Contains(pointLastClick)
@@ -2353,7 +2356,10 @@ Public Class MyControlEngine
                     ' While the button is held, it shows pressed when the pointer is over it and
                     ' normal when the pointer is dragged off.
                     Case &H200 ' WM_MOUSEMOVE
-                        Dim pointLastClick As Point = Me.ScreenToWindow(New Point(msg.LParam.ToInt32))
+                        ' The message carries client coordinates of the window it went to.
+                        Dim pointLastClick As Point = New Point(msg.LParam.ToInt32)
+                        DrawUtil.ClientToScreen(msg.HWnd, pointLastClick)
+                        pointLastClick = Me.ScreenToWindow(pointLastClick)
 
                         ' do things look like mouse is over the button?
                         Select Case btn

@@ -5,7 +5,7 @@
  * frame included; a device context is a libgdiplus GpGraphics (what Mono's Graphics.FromHdc
  * takes), and no window message is ever delivered.
  *
- * Real: window rectangles and DCX_WINDOW device contexts of the whole window, GetDC on the client
+ * Real: window rectangles, ClientToScreen, and DCX_WINDOW device contexts of the whole window, GetDC on the client
  * window, memory device contexts, BitBlt from a memory DC to a window, GetWindowText (the whole
  * window's WM_NAME, where Mono keeps a control's Text), and RedrawWindow/UpdateWindow, which ask X
  * for an exposure so Mono repaints.
@@ -123,6 +123,14 @@ int GetWindowRect(Window window, RECT *rect)
     if (!window || !display())
         return 0;
     return window_rect(whole_window(window), rect);
+}
+
+int ClientToScreen(Window window, int *point)
+{
+    Window child;
+    if (!window || !display())
+        return 0;
+    return XTranslateCoordinates(dpy, window, DefaultRootWindow(dpy), point[0], point[1], &point[0], &point[1], &child);
 }
 
 int OffsetRect(RECT *rect, int dx, int dy)
