@@ -47,7 +47,8 @@ Public Class CListView
 
     Private Sub OnDrawColumnHeader(ByVal sender As Object, ByVal e As DrawListViewColumnHeaderEventArgs)
         Dim myListView As ListView = sender
-        Dim g As Graphics = Graphics.FromHdc(DrawUtil.GetDC(Me._HwndHeader))
+        Dim hdc As IntPtr = DrawUtil.GetDC(Me._HwndHeader)
+        Dim g As Graphics = Graphics.FromHdc(hdc)
         Dim rectItem As New DrawUtil.RECT
         DrawUtil.SendMessage(Me._HwndHeader, HDM_GETITEMRECT, e.ColumnIndex, rectItem)
 
@@ -92,13 +93,17 @@ Public Class CListView
                     DrawUtil.DrawImage(e.Graphics, Me._Skin.Image, Me._Skin.Count, Math.Min(Me._Skin.Count, 4), Me._Skin.stretchMargins, rectTotal)
             End Select
         End If
+        g.Dispose()
+        DrawUtil.ReleaseDC(Me._HwndHeader, hdc)
     End Sub
 
     Private Sub OnDrawItem(ByVal sender As Object, ByVal e As DrawListViewItemEventArgs)
         If e.Item.Selected Then
             ' Selected rows get a vertical gradient from ControlDark at the top to white at the
             ' bottom.
-            e.Graphics.FillRectangle(New System.Drawing.Drawing2D.LinearGradientBrush(e.Bounds, System.Drawing.Color.FromKnownColor(Drawing.KnownColor.ControlDark), Color.White, System.Drawing.Drawing2D.LinearGradientMode.Vertical), e.Bounds)
+            Using brush As New System.Drawing.Drawing2D.LinearGradientBrush(e.Bounds, System.Drawing.Color.FromKnownColor(Drawing.KnownColor.ControlDark), Color.White, System.Drawing.Drawing2D.LinearGradientMode.Vertical)
+                e.Graphics.FillRectangle(brush, e.Bounds)
+            End Using
         End If
 
         ' Create image rect & body rect
@@ -140,6 +145,7 @@ Public Class CListView
             If myListView.Columns(0).Width > rectImg.Width + 8 Then
                 DrawUtil.DrawText(e.Graphics, rectBody, e.Item.Text, e.Item.Font, e.Item.ForeColor, sf, ContentAlignment.MiddleLeft)
             End If
+            sf.Dispose()
         Else
             e.DrawText()
         End If
@@ -184,10 +190,11 @@ Public Class CListView
         listViewGraphics = Graphics.FromHwnd(Me._HwndMy)
         ' Dark lines on the left and bottom and light lines on the top and right give a sunken
         ' border.
-        listViewGraphics.DrawLine(New Pen(Color.FromKnownColor(Drawing.KnownColor.ControlDark), 1), rectClient.X, rectClient.Y + 1, rectClient.X, rectClient.Height)
-        listViewGraphics.DrawLine(New Pen(Color.FromKnownColor(Drawing.KnownColor.ControlDark), 1), rectClient.X, rectClient.Height, rectClient.Width, rectClient.Height)
-        listViewGraphics.DrawLine(New Pen(Color.FromKnownColor(Drawing.KnownColor.ControlLight), 1), rectClient.X, rectClient.Y, rectClient.Width, rectClient.Y)
-        listViewGraphics.DrawLine(New Pen(Color.FromKnownColor(Drawing.KnownColor.ControlLight), 1), rectClient.Width, rectClient.Y, rectClient.Width, rectClient.Height)
+        listViewGraphics.DrawLine(SystemPens.ControlDark, rectClient.X, rectClient.Y + 1, rectClient.X, rectClient.Height - 1)
+        listViewGraphics.DrawLine(SystemPens.ControlDark, rectClient.X, rectClient.Height - 1, rectClient.Width - 1, rectClient.Height - 1)
+        listViewGraphics.DrawLine(SystemPens.ControlLight, rectClient.X, rectClient.Y, rectClient.Width - 1, rectClient.Y)
+        listViewGraphics.DrawLine(SystemPens.ControlLight, rectClient.Width - 1, rectClient.Y, rectClient.Width - 1, rectClient.Height - 1)
+        listViewGraphics.Dispose()
 
         ' Draw the header
         header = Graphics.FromHwnd(Me._HwndHeader)
@@ -200,7 +207,7 @@ Public Class CListView
             DrawUtil.SendMessage(Me._HwndHeader, HDM_GETITEMRECT, columnIndex, rectItem)
             Dim rectImg As Rectangle = Rectangle.FromLTRB(rectItem.left, rectItem.top, rectItem.right, rectItem.bottom)
             DrawUtil.DrawImage(header, Me._Skin.Image, Me._Skin.Count, Math.Min(Me._Skin.Count, 1), Me._Skin.stretchMargins, rectImg)
-            header.DrawLine(New Pen(Color.FromKnownColor(Drawing.KnownColor.ControlDarkDark), 1), rectImg.X + rectImg.Width, rectImg.Y, rectImg.X + rectImg.Width, rectImg.Y + rectImg.Height)
+            header.DrawLine(SystemPens.ControlDarkDark, rectImg.X + rectImg.Width, rectImg.Y, rectImg.X + rectImg.Width, rectImg.Y + rectImg.Height)
         Next
 
         ''''' draw the last column extended space
@@ -208,6 +215,7 @@ Public Class CListView
             Dim rectTotal As Rectangle = New Rectangle(rectItem.right, rectItem.top, rectClient.Right - rectItem.right, rectItem.bottom - rectItem.top)
             DrawUtil.DrawImage(header, Me._Skin.Image, Me._Skin.Count, Math.Min(Me._Skin.Count, 1), Me._Skin.stretchMargins, rectTotal)
         End If
+        header.Dispose()
     End Sub
 
     Protected Overrides Sub WndProc(ByRef m As Message)

@@ -38,16 +38,16 @@ Public Class CProgressBar
 
 
                 Dim g As Graphics = Graphics.FromHwnd(m.HWnd)
-                g.DrawRectangle(New Pen(Color.FromKnownColor(KnownColor.ControlDarkDark), 1), rec)
+                g.DrawRectangle(SystemPens.ControlDarkDark, rec)
 
                 ' The background always uses index 1, limited to Count.
                 DrawUtil.DrawImage(g, _Skin.Image, _Skin.Count, [Math].Min(_Skin.Count, 1), _Skin.stretchMargins, rec)
 
                 '计算长度
                 Dim PrBar As ProgressBar = CType(Control.FromHandle(m.HWnd), ProgressBar)
-                ' Chunk width is Width * Value / Maximum. Width 200, Maximum 100 and Value 25 give
-                ' 200 / 4 = 50. Value 0 divides to Infinity, so sW becomes 0.
-                Dim sW As Decimal = rec.Width / (PrBar.Maximum / PrBar.Value)
+                ' Chunk width is (Width - 2) * Value / Maximum, inside the border. Width 202, Maximum
+                ' 100 and Value 25 give 200 / 4 = 50. Value 0 divides to Infinity, so sW becomes 0.
+                Dim sW As Decimal = (rec.Width - 2) / (PrBar.Maximum / PrBar.Value)
 
 
                 ' Value 0 draws no chunk. Otherwise the chunk starts 1 pixel inside the border and
@@ -55,10 +55,11 @@ Public Class CProgressBar
                 If PrBar.Value > 0 And PrBar.Value < PrBar.Maximum Then
                     DrawUtil.DrawImage(g, _SkinChunk.Image, _SkinChunk.Count, [Math].Min(_SkinChunk.Count, 1), _SkinChunk.stretchMargins, _
         New Rectangle(rec.X + 1, rec.Y + 1, Convert.ToInt32(sW), rec.Height - 2))
-                ElseIf PrBar.Value = PrBar.Maximum Then '100%时，有毛病
+                ElseIf PrBar.Value = PrBar.Maximum Then
                     DrawUtil.DrawImage(g, _SkinChunk.Image, _SkinChunk.Count, [Math].Min(_SkinChunk.Count, 1), _SkinChunk.stretchMargins, _
         New Rectangle(rec.X + 1, rec.Y + 1, Convert.ToInt32(sW), rec.Height - 2))
                 End If
+                g.Dispose()
         End Select
     End Sub
 
