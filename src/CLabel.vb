@@ -49,6 +49,7 @@ Public Class CLabel
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                Me.ReleaseHandle()
             End If
         End If
         Me.disposedValue = True

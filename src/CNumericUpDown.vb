@@ -213,11 +213,22 @@ Public Class CNumericUpDown
     Private disposedValue As Boolean = False        ' To detect redundant calls
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        ' This only records disposal. The handle stays assigned and the button handlers stay
-        ' attached.
         If Not Me.disposedValue Then
             If disposing Then
                 ' 释放其他状态(托管对象)。
+                Me.ReleaseHandle()
+                For Each child As IntPtr In DrawUtil.GetChildWindows(_HwndMy)
+                    Dim ctl As Control = Control.FromHandle(child)
+                    If ctl IsNot Nothing Then
+                        RemoveHandler ctl.Paint, AddressOf Btn_Paint
+                        RemoveHandler ctl.MouseEnter, AddressOf Btn_OnMouseEnter
+                        RemoveHandler ctl.MouseDown, AddressOf Btn_OnMouseDown
+                        RemoveHandler ctl.MouseUp, AddressOf Btn_OnMouseUp
+                        RemoveHandler ctl.MouseLeave, AddressOf Btn_OnMouseLeave
+                    End If
+                Next
+                If imgDown IsNot Nothing Then imgDown.Dispose()
+                If imgUp IsNot Nothing Then imgUp.Dispose()
             End If
 
             ' 释放您自己的状态(非托管对象)。

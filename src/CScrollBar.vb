@@ -102,7 +102,7 @@ Public Class CScrollBar
         Select Case m.Msg
             Case &HF ' WM_PAINT
                 ' _blnPaint stops a nested WM_PAINT arriving during DrawScroll from drawing again.
-                ' Such a nested message goes only to the base handler.
+                ' Such a nested message has already been to the base handler above.
                 If Not _blnPaint Then
                     _blnPaint = True
                     DrawScroll()
@@ -110,8 +110,6 @@ Public Class CScrollBar
                     ' Then while scrolling, it will be shake
                     ' 1 is much better than 0
                     m.Result = New IntPtr(1)
-                Else
-                    MyBase.WndProc(m)
                 End If
             ' Reflected scroll notifications redraw at once and then queue an internal paint,
             ' which comes back here as WM_PAINT.
@@ -166,8 +164,8 @@ Public Class CScrollBar
             Dim thumbsize As Integer = 0
 
             ' Vertical arrow frames: up uses 1 away from the cursor, 2 under it, 3 under it while
-            ' GetKeyState(1) is nonzero, 4 disabled. Down uses 5 to 8 in the same order. The track
-            ' uses 1 when enabled and 4 when disabled.
+            ' the left button is down (GetKeyState(1) negative), 4 disabled. Down uses 5 to 8 in
+            ' the same order. The track uses 1 when enabled and 4 when disabled.
             If _Orientation = Orientation.Vertical Then
                 Dim hitTest As Point = Cursor.Position
                 ' Cursor.Position is in screen coordinates. Converting it makes it comparable with
@@ -193,7 +191,7 @@ Public Class CScrollBar
 
                     'Up
                     If ScrollArrowUp.Contains(hitTest) Then
-                        If GetKeyState(1) Then
+                        If GetKeyState(1) < 0 Then
                             DrawImage(g, _ScrollArrowImage.Image, _ScrollArrowImage.Count, Math.Min(_ScrollArrowImage.Count, 3), _ScrollArrowImage.stretchMargins, ScrollArrowUp)
                         Else
                             DrawImage(g, _ScrollArrowImage.Image, _ScrollArrowImage.Count, Math.Min(_ScrollArrowImage.Count, 2), _ScrollArrowImage.stretchMargins, ScrollArrowUp)
@@ -204,7 +202,7 @@ Public Class CScrollBar
 
                     'Down
                     If ScrollArrowDown.Contains(hitTest) Then
-                        If GetKeyState(1) Then
+                        If GetKeyState(1) < 0 Then
                             DrawImage(g, _ScrollArrowImage.Image, _ScrollArrowImage.Count, Math.Min(_ScrollArrowImage.Count, 7), _ScrollArrowImage.stretchMargins, ScrollArrowDown)
                         Else
                             DrawImage(g, _ScrollArrowImage.Image, _ScrollArrowImage.Count, Math.Min(_ScrollArrowImage.Count, 6), _ScrollArrowImage.stretchMargins, ScrollArrowDown)
@@ -234,6 +232,7 @@ Public Class CScrollBar
                     DrawImage(g, _ScrollArrowImage.Image, _ScrollArrowImage.Count, Math.Min(_ScrollArrowImage.Count, 4), _ScrollArrowImage.stretchMargins, ScrollArrowUp)
                     'Down
                     DrawImage(g, _ScrollArrowImage.Image, _ScrollArrowImage.Count, Math.Min(_ScrollArrowImage.Count, 8), _ScrollArrowImage.stretchMargins, ScrollArrowDown)
+                    g.Dispose()
                 End If
 
             ElseIf _Orientation = Orientation.Horizontal Then
@@ -257,11 +256,12 @@ Public Class CScrollBar
                     ' bar fills the horizontal one.
                     imgTrackLeft.RotateFlip(RotateFlipType.Rotate90FlipNone)
                     'Track
-                    DrawImage(g, imgTrackLeft, _ScrollTrackImage.Count, Math.Min(_ScrollTrackImage.Count, 1), _ScrollTrackImage.stretchMargins, scrollbarBounds)
+                    DrawImage(g, imgTrackLeft, 1, 1, _ScrollTrackImage.stretchMargins, scrollbarBounds)
+                    imgTrackLeft.Dispose()
 
                     'Left
                     If ScrollArrowLeft.Contains(hitTest) Then
-                        If GetKeyState(1) Then
+                        If GetKeyState(1) < 0 Then
                             '# 11
                             DrawImage(g, _ScrollArrowImage.Image, _ScrollArrowImage.Count, Math.Min(_ScrollArrowImage.Count, 11), _ScrollArrowImage.stretchMargins, ScrollArrowLeft)
                         Else
@@ -275,7 +275,7 @@ Public Class CScrollBar
 
                     'Right
                     If ScrollArrowRight.Contains(hitTest) Then
-                        If GetKeyState(1) Then
+                        If GetKeyState(1) < 0 Then
                             '# 15
                             DrawImage(g, _ScrollArrowImage.Image, _ScrollArrowImage.Count, Math.Min(_ScrollArrowImage.Count, 15), _ScrollArrowImage.stretchMargins, ScrollArrowRight)
                         Else
@@ -303,14 +303,17 @@ Public Class CScrollBar
                     ' the frame's own size. It is then rotated and finally drawn stretched into
                     ' the thumb rectangle.
                     Dim bmp As New Bitmap(imgThumbL.Width, imgThumbL.Height)
+                    imgThumbL.Dispose()
                     imgThumbL = Nothing
                     Dim g2 As Graphics = Graphics.FromImage(bmp)
                     DrawImage(g2, _ScrollThumbImage.Image, _ScrollThumbImage.Count, Math.Min(_ScrollThumbImage.Count, 1), New Padding(0, 0, 0, 0), New Rectangle(0, 0, bmp.Width, bmp.Height))
+                    g2.Dispose()
                     bmp.RotateFlip(RotateFlipType.Rotate90FlipX)
                     ' After the rotation the margins change axes: left takes the frame's top
                     ' margin, top its left, right its bottom, and bottom its right. Count and
                     ' index are 1 because bmp holds a single frame.
                     DrawImage(g, bmp, 1, 1, New Padding(_ScrollThumbImage.stretchMargins.Top, _ScrollThumbImage.stretchMargins.Left, _ScrollThumbImage.stretchMargins.Bottom, _ScrollThumbImage.stretchMargins.Right), scrollBound)
+                    bmp.Dispose()
                     g.Dispose()
                 Else
                     'disabled
@@ -320,6 +323,7 @@ Public Class CScrollBar
                     DrawImage(g, _ScrollArrowImage.Image, _ScrollArrowImage.Count, Math.Min(_ScrollArrowImage.Count, 4), _ScrollArrowImage.stretchMargins, ScrollArrowLeft)
                     'Right
                     DrawImage(g, _ScrollArrowImage.Image, _ScrollArrowImage.Count, Math.Min(_ScrollArrowImage.Count, 8), _ScrollArrowImage.stretchMargins, ScrollArrowRight)
+                    g.Dispose()
                 End If
             End If
 
@@ -368,6 +372,15 @@ Public Class CScrollBar
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                Me.ReleaseHandle()
+                Dim bar As ScrollBar = TryCast(Control.FromHandle(_HwndMy), ScrollBar)
+                If bar IsNot Nothing Then
+                    RemoveHandler bar.Scroll, AddressOf OnScroll
+                    RemoveHandler bar.MouseEnter, AddressOf OnMouseEnter
+                    RemoveHandler bar.MouseHover, AddressOf OnMouseHover
+                    RemoveHandler bar.MouseLeave, AddressOf OnMouseLeave
+                    If bar.Parent IsNot Nothing Then RemoveHandler bar.Parent.Paint, AddressOf OnParentPaint
+                End If
             End If
         End If
         Me.disposedValue = True

@@ -34,7 +34,9 @@ Public Class CTabControl
                 If tabs.Parent IsNot Nothing Then
                     ' The parent BackColor fill covers the whole client area that the base
                     ' paint drew. The tab headers are then drawn over it.
-                    tabs.CreateGraphics().FillRectangle(New SolidBrush(tabs.Parent.BackColor), tabs.ClientRectangle)
+                    Using cg As Graphics = tabs.CreateGraphics(), brush As New SolidBrush(tabs.Parent.BackColor)
+                        cg.FillRectangle(brush, tabs.ClientRectangle)
+                    End Using
                 End If
                 Dim windowRect As DrawUtil.RECT
                 DrawUtil.GetWindowRect(m.HWnd, windowRect)
@@ -70,8 +72,9 @@ Public Class CTabControl
                     End With
 
                     DrawUtil.DrawText(g, New Rectangle(r.left, r.top, r.right - r.left, r.bottom - r.top), tabs.TabPages(i).Text, tabs.TabPages(i).Font, tabs.TabPages(i).ForeColor, KFormat, ContentAlignment.MiddleCenter)
-
+                    KFormat.Dispose()
                 Next
+                g.Dispose()
             Case Else
                 MyBase.WndProc(m)
         End Select
@@ -117,6 +120,7 @@ Public Class CTabControl
             ' OnPaint is protected, so it is invoked through reflection to paint once straight
             ' away with the new skin.
             CType(tabs.GetType().GetMethod("OnPaint", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic), System.Reflection.MethodInfo).Invoke(tabs, New Object() {pe})
+            pe.Graphics.Dispose()
 
         End If
     End Sub
@@ -125,7 +129,9 @@ Public Class CTabControl
         Dim tabs As TabControl = DirectCast(sender, TabControl)
         ' The first call paints the whole client area on a new Graphics; the second paints
         ' only this item's bounds.
-        DrawUtil.DrawImage(tabs.CreateGraphics(), _skin.Image, _skin.Count, Math.Min(_skin.Count, 1), _skin.stretchMargins, tabs.ClientRectangle)
+        Using g As Graphics = tabs.CreateGraphics()
+            DrawUtil.DrawImage(g, _skin.Image, _skin.Count, Math.Min(_skin.Count, 1), _skin.stretchMargins, tabs.ClientRectangle)
+        End Using
         DrawUtil.DrawImage(e.Graphics, _skin.Image, _skin.Count, Math.Min(_skin.Count, 1), _skin.stretchMargins, e.Bounds)
 
     End Sub
@@ -143,10 +149,17 @@ Public Class CTabControl
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                Me.ReleaseHandle()
+                For Each page As CTabPage In _OTabPage.Values
+                    page.Dispose()
+                Next
+                Dim tabs As TabControl = TryCast(Control.FromHandle(_HwndButton), TabControl)
+                If tabs IsNot Nothing Then
+                    RemoveHandler tabs.Paint, AddressOf Button_Paint
+                    RemoveHandler tabs.DrawItem, AddressOf OnDrawItem
+                End If
             End If
         End If
-        ' Only the flag is set. Nothing is released, and the window stays assigned to this
-        ' NativeWindow.
         Me.disposedValue = True
     End Sub
 

@@ -31,6 +31,7 @@ Public Class CTabPage
                 DrawUtil.OffsetRect(windowRect, -windowRect.left, -windowRect.top)
                 ' The state row index is Min(Count, 1): 0 when Count is 0, otherwise 1.
                 DrawUtil.DrawImage(g, _skin.Image, _skin.Count, Math.Min(_skin.Count, 1), _skin.stretchMargins, New Rectangle(windowRect.left, windowRect.top, windowRect.right - windowRect.left, windowRect.bottom - windowRect.top))
+                g.Dispose()
 
             Case Else
                 MyBase.WndProc(m)
@@ -52,9 +53,9 @@ Public Class CTabPage
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                Me.ReleaseHandle()
             End If
         End If
-        ' Only the flag is set. The window stays assigned to this NativeWindow.
         Me.disposedValue = True
     End Sub
 
