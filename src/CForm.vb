@@ -1080,7 +1080,9 @@ Public Class CForm
             Dim c As Form = CType(Control.FromHandle(hWnd), Form)
             If c IsNot Nothing Then
                 Dim g1 As Graphics = c.CreateGraphics()
-                g1.FillRectangle(New SolidBrush(c.BackColor), c.ClientRectangle)
+                Using brush As New SolidBrush(c.BackColor)
+                    g1.FillRectangle(brush, c.ClientRectangle)
+                End Using
                 g1.Dispose()
             End If
 
@@ -1113,14 +1115,15 @@ Public Class CForm
 
             Finally
                 ' The bitmap and the memory DC are freed even when painting throws.
-                DeleteObject(hBmp)
+                ' The DC goes first, so the bitmap is no longer selected into it when it is deleted.
                 DeleteDC(hDCMem)
+                DeleteObject(hBmp)
             End Try
         Finally
             ' Handle is the window assigned in SkinWindow, so the DC goes back to the window it
             ' came from.
             ReleaseDC(Handle, hDCwindow)
-
+            If clipRegion IsNot Nothing Then clipRegion.Dispose()
 
         End Try
 
@@ -1507,6 +1510,7 @@ Public Class CForm
             GetWindowText(Me.Handle, sb, 65535)
             g.DrawString(sb.ToString(), SystemFonts.CaptionFont, textBrush, titleRect, titleFormat)
             textBrush.Dispose()
+            titleFormat.Dispose()
             Return
         End If
 
@@ -1546,10 +1550,14 @@ Public Class CForm
 
         Dim textBrush1 As New SolidBrush(SystemColors.ActiveCaptionText)
 
-        g.DrawString(frm.Text, SystemFonts.CaptionFont, _
+        ' The title is read from the window, which also serves a dialog that no Form stands behind.
+        Dim title As New StringBuilder(65535)
+        GetWindowText(Me.Handle, title, 65535)
+        g.DrawString(title.ToString(), SystemFonts.CaptionFont, _
           textBrush1, textrect, format1)
 
         textBrush1.Dispose()
+        format1.Dispose()
 
     End Sub
     ''' <summary>

@@ -74,9 +74,9 @@ Public Class CMySkinEngine
                 myEngine.LoadSkinImage()
             End If
             Try
-                ' Add throws if the handle is already present, and the empty Catch then keeps the
-                ' first wrapper.
-                _ODialogButton.Add(e.Handle, New CDialogButton(e.Handle, myEngine.ButtonImage))
+                ' A handle already present belonged to a window since destroyed, whose wrapper is
+                ' replaced.
+                _ODialogButton(e.Handle) = New CDialogButton(e.Handle, myEngine.ButtonImage)
             Catch ex As Exception
             End Try
         ElseIf e.ClassName.ToLower = "ComboBox".ToLower Then
@@ -85,7 +85,7 @@ Public Class CMySkinEngine
                 myEngine.LoadSkinImage()
             End If
             Try
-                _ODialogComboBox.Add(e.Handle, New CDialogComboBox(e.Handle, myEngine.ComboBoxImage, myEngine.ComboBoxArrowImage))
+                _ODialogComboBox(e.Handle) = New CDialogComboBox(e.Handle, myEngine.ComboBoxImage, myEngine.ComboBoxArrowImage)
             Catch ex As Exception
             End Try
         End If

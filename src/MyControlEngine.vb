@@ -425,11 +425,13 @@ Public Class MyControlEngine
             Else
                 Dim xs As XmlSerializer = New XmlSerializer(GetType(CMySkin))
                 Dim myFileStream As FileStream = New FileStream(Me.strSkinFile, FileMode.Open)
-
-                clsMySkin = New CMySkin
-                ' The freshly created CMySkin is immediately replaced by the deserialized one.
-                clsMySkin = CType(xs.Deserialize(myFileStream), CMySkin)
-                myFileStream.Close()
+                Try
+                    clsMySkin = New CMySkin
+                    ' The freshly created CMySkin is immediately replaced by the deserialized one.
+                    clsMySkin = CType(xs.Deserialize(myFileStream), CMySkin)
+                Finally
+                    myFileStream.Close()
+                End Try
 
                 Me.StyleColor = clsMySkin.StyleColor
             End If
@@ -1034,15 +1036,15 @@ Public Class MyControlEngine
     Private Delegate Sub DelegateDoControlAdded(ByVal HwndForm As IntPtr)
 
     ''' <summary>
-    ''' Subscribes OnControlAdded on the form and on every registered control. AddHandler does not
-    ''' check for an existing subscription, so calling this again for the same controls makes the
-    ''' handler run more than once per added control.
+    ''' Subscribes OnControlAdded on the form and on every registered control, once: each earlier
+    ''' subscription is removed first, so calling this again for the same controls adds none.
     ''' </summary>
     Private Sub DoControlAdded(ByVal HwndForm As IntPtr)
 
         Dim frm As Form = Control.FromHandle(HwndForm)
 
         If frm IsNot Nothing Then
+            RemoveHandler frm.ControlAdded, AddressOf OnControlAdded
             AddHandler frm.ControlAdded, AddressOf OnControlAdded
         End If
 
@@ -1053,6 +1055,7 @@ Public Class MyControlEngine
 
             ctrl = Control.FromHandle(pair.Key)
             If Not ctrl Is Nothing Then
+                RemoveHandler ctrl.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1064,6 +1067,7 @@ Public Class MyControlEngine
 
             ctrl2 = Control.FromHandle(pair2.Key)
             If Not ctrl2 Is Nothing Then
+                RemoveHandler ctrl2.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl2.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1075,6 +1079,7 @@ Public Class MyControlEngine
 
             ctrl3 = Control.FromHandle(pair3.Key)
             If Not ctrl3 Is Nothing Then
+                RemoveHandler ctrl3.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl3.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1086,6 +1091,7 @@ Public Class MyControlEngine
 
             ctrl4 = Control.FromHandle(pair4.Key)
             If Not ctrl4 Is Nothing Then
+                RemoveHandler ctrl4.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl4.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1097,6 +1103,7 @@ Public Class MyControlEngine
 
             ctrl5 = Control.FromHandle(pair5.Key)
             If Not ctrl5 Is Nothing Then
+                RemoveHandler ctrl5.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl5.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1108,6 +1115,7 @@ Public Class MyControlEngine
 
             ctrl6 = Control.FromHandle(pair6.Key)
             If Not ctrl6 Is Nothing Then
+                RemoveHandler ctrl6.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl6.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1119,6 +1127,7 @@ Public Class MyControlEngine
 
             ctrl7 = Control.FromHandle(pair7.Key)
             If Not ctrl7 Is Nothing Then
+                RemoveHandler ctrl7.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl7.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1130,6 +1139,7 @@ Public Class MyControlEngine
 
             ctrl8 = Control.FromHandle(pair8.Key)
             If Not ctrl8 Is Nothing Then
+                RemoveHandler ctrl8.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl8.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1141,6 +1151,7 @@ Public Class MyControlEngine
 
             ctrl9 = Control.FromHandle(pair9.Key)
             If Not ctrl9 Is Nothing Then
+                RemoveHandler ctrl9.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl9.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1152,6 +1163,7 @@ Public Class MyControlEngine
 
             ctrl10 = Control.FromHandle(pair10.Key)
             If Not ctrl10 Is Nothing Then
+                RemoveHandler ctrl10.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl10.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1163,6 +1175,7 @@ Public Class MyControlEngine
 
             ctrl11 = Control.FromHandle(pair11.Key)
             If Not ctrl11 Is Nothing Then
+                RemoveHandler ctrl11.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl11.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1174,6 +1187,7 @@ Public Class MyControlEngine
 
             ctrl12 = Control.FromHandle(pair12.Key)
             If Not ctrl12 Is Nothing Then
+                RemoveHandler ctrl12.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl12.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1185,6 +1199,7 @@ Public Class MyControlEngine
 
             ctrl13 = Control.FromHandle(pair13.Key)
             If Not ctrl13 Is Nothing Then
+                RemoveHandler ctrl13.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl13.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1196,6 +1211,7 @@ Public Class MyControlEngine
 
             ctrl14 = Control.FromHandle(pair14.Key)
             If Not ctrl14 Is Nothing Then
+                RemoveHandler ctrl14.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl14.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1207,6 +1223,7 @@ Public Class MyControlEngine
 
             ctrl15 = Control.FromHandle(pair15.Key)
             If Not ctrl15 Is Nothing Then
+                RemoveHandler ctrl15.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl15.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1218,6 +1235,7 @@ Public Class MyControlEngine
 
             ctrl16 = Control.FromHandle(pair16.Key)
             If Not ctrl16 Is Nothing Then
+                RemoveHandler ctrl16.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl16.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1229,6 +1247,7 @@ Public Class MyControlEngine
 
             ctrl17 = Control.FromHandle(pair17.Key)
             If Not ctrl17 Is Nothing Then
+                RemoveHandler ctrl17.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl17.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1240,6 +1259,7 @@ Public Class MyControlEngine
 
             ctrl18 = Control.FromHandle(pair18.Key)
             If Not ctrl18 Is Nothing Then
+                RemoveHandler ctrl18.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl18.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1251,6 +1271,7 @@ Public Class MyControlEngine
 
             ctrl19 = Control.FromHandle(pair19.Key)
             If Not ctrl19 Is Nothing Then
+                RemoveHandler ctrl19.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl19.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1262,6 +1283,7 @@ Public Class MyControlEngine
 
             ctrl20 = Control.FromHandle(pair20.Key)
             If Not ctrl20 Is Nothing Then
+                RemoveHandler ctrl20.ControlAdded, AddressOf OnControlAdded
                 AddHandler ctrl20.ControlAdded, AddressOf OnControlAdded
             End If
         Next
@@ -1345,9 +1367,13 @@ Public Class MyControlEngine
 
             End Try
         ElseIf sCntrName = "combobox" Then
-            Me._OComboBox.Add(e.Control.Handle, New CComboBox(e.Control.Handle, Me.ComboBoxImage, Me.ComboBoxArrowImage))
+            Try
+                Me._OComboBox.Add(e.Control.Handle, New CComboBox(e.Control.Handle, Me.ComboBoxImage, Me.ComboBoxArrowImage))
 
-            e.Control.Refresh()
+                e.Control.Refresh()
+            Catch ex As Exception
+
+            End Try
         ElseIf sCntrName = "toolstripcomboboxcontrol" Then
             Try
                 Me._OToolStripComboBoxControl.Add(e.Control.Handle, New CToolStripComboBoxControl(e.Control.Handle, Me.ComboBoxImage, Me.ComboBoxArrowImage))
@@ -2530,7 +2556,9 @@ Public Class MyControlEngine
                 Dim createdGraphics As Graphics
                 With frm
                     createdGraphics = .CreateGraphics()
-                    createdGraphics.FillRectangle(New SolidBrush(frm.BackColor), frm.ClientRectangle)
+                    Using brush As New SolidBrush(frm.BackColor)
+                        createdGraphics.FillRectangle(brush, frm.ClientRectangle)
+                    End Using
                     createdGraphics.Dispose()
                 End With
 
@@ -2560,14 +2588,15 @@ Public Class MyControlEngine
                 DrawUtil.BitBlt(hdc, 0, 0, rectWindow.Width, rectWindow.Height, bufferCanvas, 0, 0, DrawUtil.TernaryRasterOperations.SRCCOPY)
 
             Finally
-                ' The buffer bitmap and memory DC are freed in this inner Finally, before the
-                ' window DC is released in the outer one.
-                DrawUtil.DeleteObject(buffer)
+                ' The memory DC and then the buffer bitmap, no longer selected into it, are freed in
+                ' this inner Finally, before the window DC is released in the outer one.
                 DrawUtil.DeleteDC(bufferCanvas)
+                DrawUtil.DeleteObject(buffer)
             End Try
 
         Finally
             DrawUtil.ReleaseDC(Me.Handle, hdc)
+            If region IsNot Nothing Then region.Dispose()
         End Try
     End Sub
 
@@ -2855,11 +2884,14 @@ Public Class MyControlEngine
         Dim frm As Form = Control.FromHandle(Me._HwndParent)
         Dim brush As Brush = New SolidBrush(SystemColors.ActiveCaptionText)
 
-        ' draw the window title
-        g.DrawString(frm.Text, SystemFonts.CaptionFont, brush, _recWindowTitle, sf)
+        ' draw the window title, read from the window, which also serves one that no Form stands behind
+        Dim title As New System.Text.StringBuilder(65535)
+        DrawUtil.GetWindowText(Me._HwndParent, title, 65535)
+        g.DrawString(title.ToString(), SystemFonts.CaptionFont, brush, _recWindowTitle, sf)
 
         ' Dispose of the allocated resources
         brush.Dispose()
+        sf.Dispose()
     End Sub
 
 
@@ -3210,6 +3242,7 @@ Public Class MyControlEngine
                 lgBrush.InterpolationColors = cb
 
                 g.FillRectangle(lgBrush, baseRect)
+                lgBrush.Dispose()
             End If
 
         End Sub
@@ -3242,9 +3275,12 @@ Public Class MyControlEngine
                 lgBrush.InterpolationColors = cb
 
                 g.FillRectangle(lgBrush, baseRect)
+                lgBrush.Dispose()
                 ' The 2 px pen is centred on the rectangle edge, so only part of its width falls
                 ' inside the affected bounds.
-                g.DrawRectangle(New Pen(m_colorMid, 2), baseRect)
+                Using pen As New Pen(m_colorMid, 2)
+                    g.DrawRectangle(pen, baseRect)
+                End Using
             End If
 
         End Sub

@@ -41,6 +41,21 @@ Public Class WrapperTests
     End Sub
 
     <Fact>
+    Public Sub AComboBoxAddedAgainToASkinnedPanelStaysRegistered()
+        Using f As Form = ShownForm()
+            Dim panel As New Panel With {.Size = New Size(200, 100)}
+            f.Controls.Add(panel)
+            Dim engine As MyControlEngine.MyControlEngine = SkinnedEngine()
+            engine.SkinForm(f.Handle)
+            Dim combo As New ComboBox
+            panel.Controls.Add(combo)
+            panel.Controls.Remove(combo)
+            panel.Controls.Add(combo)
+            Assert.True(Registered(engine, "_OComboBox", combo))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ButtonCheckBoxAndRadioButtonPaintTheFrameOfTheirState()
         Using f As Form = ShownForm()
             Dim btn As New Button With {.Location = New Point(10, 40), .Size = New Size(80, 30)}
