@@ -1550,7 +1550,8 @@ Public Class CForm
 
         Dim textBrush1 As New SolidBrush(SystemColors.ActiveCaptionText)
 
-        ' The title is read from the window, which also serves a dialog that no Form stands behind.
+        ' The title is read from the window, which also serves a dialog that no Form stands
+        ' behind.
         Dim title As New StringBuilder(65535)
         GetWindowText(Me.Handle, title, 65535)
         g.DrawString(title.ToString(), SystemFonts.CaptionFont, _

@@ -45,8 +45,9 @@ Public Class CProgressBar
 
                 '计算长度
                 Dim PrBar As ProgressBar = CType(Control.FromHandle(m.HWnd), ProgressBar)
-                ' Chunk width is (Width - 2) * Value / Maximum, inside the border. Width 202, Maximum
-                ' 100 and Value 25 give 200 / 4 = 50. Value 0 divides to Infinity, so sW becomes 0.
+                ' Chunk width is (Width - 2) * Value / Maximum, inside the border. Width 202,
+                ' Maximum 100 and Value 25 give 200 / 4 = 50. Value 0 divides to Infinity, so sW
+                ' becomes 0.
                 Dim sW As Decimal = (rec.Width - 2) / (PrBar.Maximum / PrBar.Value)
 
 

@@ -97,8 +97,8 @@ Public Class CRadioButton
             End If
         End If
 
-        ' The text runs from just right of the glyph box to the client's right edge, with the box's top
-        ' and height.
+        ' The text runs from just right of the glyph box to the client's right edge, with the
+        ' box's top and height.
         DrawText(e.Graphics, New Rectangle(rect.X + SystemInformation.MenuCheckSize.Width, rect.Y, btn.ClientSize.Width - SystemInformation.MenuCheckSize.Width, rect.Height), btn.Text, btn.Font, btn.ForeColor, sf, btn.TextAlign)
         sf.Dispose()
     End Sub

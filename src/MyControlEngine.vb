@@ -2884,7 +2884,8 @@ Public Class MyControlEngine
         Dim frm As Form = Control.FromHandle(Me._HwndParent)
         Dim brush As Brush = New SolidBrush(SystemColors.ActiveCaptionText)
 
-        ' draw the window title, read from the window, which also serves one that no Form stands behind
+        ' draw the window title, read from the window, which also serves one that no Form
+        ' stands behind
         Dim title As New System.Text.StringBuilder(65535)
         DrawUtil.GetWindowText(Me._HwndParent, title, 65535)
         g.DrawString(title.ToString(), SystemFonts.CaptionFont, brush, _recWindowTitle, sf)
