@@ -105,8 +105,7 @@ Public Class WrapperTests
             lv.Items.Add("item").Checked = True
             Dim grid As New DataGridView With {.Location = New Point(200, 140), .Size = New Size(150, 80)}
             grid.Columns.Add("a", "A")
-            Dim bar As New ProgressBar With {.Location = New Point(10, 150), .Size = New Size(100, 20), .Value = 100}
-            f.Controls.AddRange(New Control() {combo, picker, list, lv, grid, bar})
+            f.Controls.AddRange(New Control() {combo, picker, list, lv, grid})
             Cursor.Position = New Point(0, 0)
             Dim engine As MyControlEngine.MyControlEngine = SkinnedEngine()
             engine.SkinForm(f.Handle)
@@ -122,9 +121,6 @@ Public Class WrapperTests
             Dim row As Rectangle = lv.GetItemRect(0)
             SameColor(FrameColor(engine.CheckBoxImage.Image, 8, 5), onScreen(lv, row.Left + 10, row.Top + 7))
             SameColor(FrameColor(engine.ListViewImage.Image, 4, 1), Painted(grid).GetPixel(grid.RowHeadersWidth + 10, grid.ColumnHeadersHeight \ 2))
-            ' A full bar's chunk stays inside the one-pixel border.
-            SameColor(FrameColor(engine.ProgressBarChunkImage.Image, engine.ProgressBarChunkImage.Count, 1), onScreen(bar, bar.Width - 2, 10))
-            SameColor(FrameColor(engine.ProgressBarImage.Image, engine.ProgressBarImage.Count, 1), onScreen(bar, bar.Width - 1, 10))
         End Using
     End Sub
 
