@@ -972,10 +972,7 @@ Public Class CForm
                         DrawImage(g, Me.CloseButton.Image, Me.CloseButton.Count, Math.Min(Me.CloseButton.Count, 2), Me.CloseButton.stretchMargins, recCls)
                     Case CForm.ThisCaptionButtonState.preesed
                         DrawImage(g, Me.CloseButton.Image, Me.CloseButton.Count, Math.Min(Me.CloseButton.Count, 4), Me.CloseButton.stretchMargins, recCls)
-                    Case Else
-
                 End Select
-                Exit Select
             Case ThisCaptionButton.MaxButton
                 Select Case tcbs
                     Case CForm.ThisCaptionButtonState.normal
@@ -984,10 +981,7 @@ Public Class CForm
                         DrawImage(g, Me.MaxButton.Image, Me.MaxButton.Count, Math.Min(Me.MaxButton.Count, 2), Me.MaxButton.stretchMargins, recMax)
                     Case CForm.ThisCaptionButtonState.preesed
                         DrawImage(g, Me.MaxButton.Image, Me.MaxButton.Count, Math.Min(Me.MaxButton.Count, 4), Me.MaxButton.stretchMargins, recMax)
-                    Case Else
-
                 End Select
-                Exit Select
             Case ThisCaptionButton.MinButton
                 Select Case tcbs
                     Case CForm.ThisCaptionButtonState.normal
@@ -996,24 +990,16 @@ Public Class CForm
                         DrawImage(g, Me.MinButton.Image, Me.MinButton.Count, Math.Min(Me.MinButton.Count, 2), Me.MinButton.stretchMargins, recMin)
                     Case CForm.ThisCaptionButtonState.preesed
                         DrawImage(g, Me.MinButton.Image, Me.MinButton.Count, Math.Min(Me.MinButton.Count, 4), Me.MinButton.stretchMargins, recMin)
-                    Case Else
                 End Select
-                Exit Select
             Case ThisCaptionButton.RestoreButton
                 Select Case tcbs
                     Case CForm.ThisCaptionButtonState.normal
                         DrawImage(g, Me.RestoreButton.Image, Me.RestoreButton.Count, Math.Min(Me.RestoreButton.Count, 1), Me.RestoreButton.stretchMargins, recMax)
-                        Exit Select
                     Case CForm.ThisCaptionButtonState.over
                         DrawImage(g, Me.RestoreButton.Image, Me.RestoreButton.Count, Math.Min(Me.RestoreButton.Count, 2), Me.RestoreButton.stretchMargins, recMax)
-                        Exit Select
                     Case CForm.ThisCaptionButtonState.preesed
                         DrawImage(g, Me.RestoreButton.Image, Me.RestoreButton.Count, Math.Min(Me.RestoreButton.Count, 4), Me.RestoreButton.stretchMargins, recMax)
-                        Exit Select
-                    Case Else
-                        Exit Select
                 End Select
-                Exit Select
         End Select
         ' The Graphics is disposed before the DC is released, because it was built on that DC.
         g.Dispose()

@@ -2257,14 +2257,12 @@ Public Class MyControlEngine
 
                 ' don't do anything over the close button.
                 args.Handled = True
-                Exit Select
             Case 8 ' HTMINBUTTON
                 If Me.DepressButton(ThisCaptionButton.MinButton) Then
                     DrawUtil.SendMessage(Me.Handle, &H112, 61472, 0) ' WM_SYSCOMMAND, SC_MINIMIZE
                 End If
 
                 args.Handled = True
-                Exit Select
             Case 9 ' HTMAXBUTTON
                 If Me.DepressButton(ThisCaptionButton.MaxButton) Then
                     ' SC_RESTORE or SC_MAXIMIZE
@@ -2273,9 +2271,6 @@ Public Class MyControlEngine
                 End If
 
                 args.Handled = True
-                Exit Select
-            Case Else
-                Exit Select
         End Select
     End Sub
 
@@ -2365,20 +2360,15 @@ Public Class MyControlEngine
                         Select Case btn
                             Case ThisCaptionButton.CloseButton
                                 mouseOver = Me.recCls.Contains(pointLastClick)
-                                Exit Select
                             Case ThisCaptionButton.MaxButton
                                 mouseOver = Me.recMax.Contains(pointLastClick)
-                                Exit Select
                             Case ThisCaptionButton.MinButton
                                 mouseOver = Me.recMin.Contains(pointLastClick)
-                                Exit Select
                             ' RestoreButton has no rectangle to test, so for it the result stays
                             ' False.
                             Case ThisCaptionButton.RestoreButton
-                                Exit Select
                         End Select
 
-                        Exit Select
                     ' While the button is held, it shows pressed when the pointer is over it and
                     ' normal when the pointer is dragged off.
                     Case &H200 ' WM_MOUSEMOVE
@@ -2396,28 +2386,20 @@ Public Class MyControlEngine
                                     Me.DrawButton(ThisCaptionButton.CloseButton, ThisCaptionButtonState.normal)
 
                                 End If
-                                Exit Select
                             Case ThisCaptionButton.MaxButton
                                 If Me.recMax.Contains(pointLastClick) Then
                                     Me.DrawButton(ThisCaptionButton.MaxButton, ThisCaptionButtonState.preesed)
                                 Else
                                     Me.DrawButton(ThisCaptionButton.MaxButton, ThisCaptionButtonState.normal)
                                 End If
-                                Exit Select
                             Case ThisCaptionButton.MinButton
                                 If Me.recMin.Contains(pointLastClick) Then
                                     Me.DrawButton(ThisCaptionButton.MinButton, ThisCaptionButtonState.preesed)
                                 Else
                                     Me.DrawButton(ThisCaptionButton.MinButton, ThisCaptionButtonState.normal)
                                 End If
-                                Exit Select
                             Case ThisCaptionButton.RestoreButton
-                                Exit Select
                         End Select
-                        Exit Select
-                    Case Else
-                        ' do nothing
-                        Exit Select
                 End Select
             End If
         Loop While (Not mouseUp)
@@ -2450,15 +2432,10 @@ Public Class MyControlEngine
                 Select Case tcbs
                     Case ThisCaptionButtonState.normal
                         DrawUtil.DrawImage(g, Me.CloseButton.Image, Me.CloseButton.Count, Math.Min(Me.CloseButton.Count, 1), Me.CloseButton.stretchMargins, Me.recCls)
-                        Exit Select
                     Case ThisCaptionButtonState.over
                         DrawUtil.DrawImage(g, Me.CloseButton.Image, Me.CloseButton.Count, Math.Min(Me.CloseButton.Count, 2), Me.CloseButton.stretchMargins, Me.recCls)
-                        Exit Select
                     Case ThisCaptionButtonState.preesed
                         DrawUtil.DrawImage(g, Me.CloseButton.Image, Me.CloseButton.Count, Math.Min(Me.CloseButton.Count, 4), Me.CloseButton.stretchMargins, Me.recCls)
-                        Exit Select
-                    Case Else
-                        Exit Select
                 End Select
 
 
@@ -2466,34 +2443,22 @@ Public Class MyControlEngine
                 Select Case tcbs
                     Case ThisCaptionButtonState.normal
                         DrawUtil.DrawImage(g, Me.MaxButton.Image, Me.MaxButton.Count, Math.Min(Me.MaxButton.Count, 1), Me.MaxButton.stretchMargins, Me.recMax)
-                        Exit Select
                     Case ThisCaptionButtonState.over
                         DrawUtil.DrawImage(g, Me.MaxButton.Image, Me.MaxButton.Count, Math.Min(Me.MaxButton.Count, 2), Me.MaxButton.stretchMargins, Me.recMax)
-                        Exit Select
                     Case ThisCaptionButtonState.preesed
                         DrawUtil.DrawImage(g, Me.MaxButton.Image, Me.MaxButton.Count, Math.Min(Me.MaxButton.Count, 4), Me.MaxButton.stretchMargins, Me.recMax)
-                        Exit Select
-                    Case Else
-                        Exit Select
                 End Select
 
-                Exit Select
             Case ThisCaptionButton.MinButton
                 Select Case tcbs
                     Case ThisCaptionButtonState.normal
                         DrawUtil.DrawImage(g, Me.MinButton.Image, Me.MinButton.Count, Math.Min(Me.MinButton.Count, 1), Me.MinButton.stretchMargins, Me.recMin)
-                        Exit Select
                     Case ThisCaptionButtonState.over
                         DrawUtil.DrawImage(g, Me.MinButton.Image, Me.MinButton.Count, Math.Min(Me.MinButton.Count, 2), Me.MinButton.stretchMargins, Me.recMin)
-                        Exit Select
                     Case ThisCaptionButtonState.preesed
                         DrawUtil.DrawImage(g, Me.MinButton.Image, Me.MinButton.Count, Math.Min(Me.MinButton.Count, 4), Me.MinButton.stretchMargins, Me.recMin)
-                        Exit Select
                 End Select
 
-                Exit Select
-            Case Else
-                Exit Select
         End Select
 
         ' Dispose the Graphics object
