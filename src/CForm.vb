@@ -496,8 +496,6 @@ Public Class CForm
         ' The hit-test code comes from WParam. If OnNonClientMouseDown marks the press Handled,
         ' the default procedure is skipped.
         Dim pt As Point = Me.ScreenToWindow(New Point(m.LParam.ToInt32()))
-
-        pt = New Point(pt.X, pt.Y)
         Dim args As New NonClientMouseEventArgs(MouseButtons.Left, 1, pt.X, pt.Y, 0, m.WParam.ToInt32())
 
         OnNonClientMouseDown(args)
@@ -522,7 +520,6 @@ Public Class CForm
     End Sub
 
     Private Sub WmNCActivate(ByRef m As System.Windows.Forms.Message)
-        Dim fActive As Boolean = m.WParam.Equals(msg_success)
         Dim frm As Form = CType(Control.FromHandle(m.HWnd), Form)
         If frm Is Nothing Then
             MyBase.WndProc(m)
@@ -717,9 +714,7 @@ Public Class CForm
 
         GetWindowRect(_HwndParent, rc)
 
-        Dim p As New Point(screenPoint.X - rc.left, screenPoint.Y - rc.top)
-
-        Return p
+        Return New Point(screenPoint.X - rc.left, screenPoint.Y - rc.top)
 
     End Function
 
@@ -732,9 +727,7 @@ Public Class CForm
 
         GetWindowRect(_HwndParent, rc)
 
-        Dim p As New Point(rc.left + windowPoint.X, rc.top + windowPoint.Y)
-
-        Return p
+        Return New Point(rc.left + windowPoint.X, rc.top + windowPoint.Y)
 
     End Function
 
@@ -857,90 +850,68 @@ Public Class CForm
         Dim fMouseUp As Boolean
         Dim frm As Form = CType(Control.FromHandle(_HwndParent), Form)
 
-        Try
-            fMouseUp = False
-            While (fMouseUp = False)
-                Dim msg As New Message()
-                If PeekMessage(msg, IntPtr.Zero, WM_MOUSEFIRST, WM_MOUSELAST, PeekMessageRemove) Then
-                    Select Case msg.Msg
+        fMouseUp = False
+        While (fMouseUp = False)
+            Dim msg As New Message()
+            If PeekMessage(msg, IntPtr.Zero, WM_MOUSEFIRST, WM_MOUSELAST, PeekMessageRemove) Then
+                Select Case msg.Msg
 
-                        Case WM_LBUTTONUP
+                    Case WM_LBUTTONUP
 
-                            DrawButton(btn, CForm.ThisCaptionButtonState.normal)
+                        DrawButton(btn, CForm.ThisCaptionButtonState.normal)
 
-                            ' The release point is in client coordinates of the window the
-                            ' message went to, and is converted to window coordinates to match
-                            ' the rec* rectangles.
-                            Dim pt As Point = New Point(msg.LParam.ToInt32())
-                            ClientToScreen(msg.HWnd, pt)
-                            pt = ScreenToWindow(pt)
+                        ' The release point is in client coordinates of the window the
+                        ' message went to, and is converted to window coordinates to match
+                        ' the rec* rectangles.
+                        Dim pt As Point = New Point(msg.LParam.ToInt32())
+                        ClientToScreen(msg.HWnd, pt)
+                        pt = ScreenToWindow(pt)
 
-                            Select Case btn
-                                Case ThisCaptionButton.CloseButton
-                                    inButton = recCls.Contains(pt)
-                                Case ThisCaptionButton.MaxButton
-                                    inButton = recMax.Contains(pt)
-                                Case ThisCaptionButton.MinButton
-                                    inButton = recMin.Contains(pt)
-                                Case ThisCaptionButton.RestoreButton
+                        Select Case btn
+                            Case ThisCaptionButton.CloseButton
+                                inButton = recCls.Contains(pt)
+                            Case ThisCaptionButton.MaxButton
+                                inButton = recMax.Contains(pt)
+                            Case ThisCaptionButton.MinButton
+                                inButton = recMin.Contains(pt)
+                            Case ThisCaptionButton.RestoreButton
 
-                            End Select
+                        End Select
 
-                            fMouseUp = True
+                        fMouseUp = True
 
-                        Case WM_MOUSEMOVE
+                    Case WM_MOUSEMOVE
 
-                            Dim pt As Point = New Point(msg.LParam.ToInt32())
-                            ClientToScreen(msg.HWnd, pt)
-                            pt = ScreenToWindow(pt)
+                        Dim pt As Point = New Point(msg.LParam.ToInt32())
+                        ClientToScreen(msg.HWnd, pt)
+                        pt = ScreenToWindow(pt)
 
-                            Select Case btn
-                                Case ThisCaptionButton.CloseButton
-                                    If recCls.Contains(pt) Then
-                                        Dim inside As Boolean = True
-                                        If inside Then
-                                            DrawButton(ThisCaptionButton.CloseButton, CForm.ThisCaptionButtonState.preesed)
-                                        Else
-                                            DrawButton(ThisCaptionButton.CloseButton, CForm.ThisCaptionButtonState.over)
-                                        End If
-                                    Else
-                                        DrawButton(ThisCaptionButton.CloseButton, CForm.ThisCaptionButtonState.normal)
-                                    End If
-                                Case ThisCaptionButton.MaxButton
-                                    If (recMax.Contains(pt)) Then
-                                        Dim inside As Boolean = True
+                        Select Case btn
+                            Case ThisCaptionButton.CloseButton
+                                If recCls.Contains(pt) Then
+                                    DrawButton(ThisCaptionButton.CloseButton, CForm.ThisCaptionButtonState.preesed)
+                                Else
+                                    DrawButton(ThisCaptionButton.CloseButton, CForm.ThisCaptionButtonState.normal)
+                                End If
+                            Case ThisCaptionButton.MaxButton
+                                If (recMax.Contains(pt)) Then
+                                    DrawButton(ThisCaptionButton.MaxButton, CForm.ThisCaptionButtonState.preesed)
+                                Else
+                                    DrawButton(ThisCaptionButton.MaxButton, CForm.ThisCaptionButtonState.normal)
+                                End If
+                            Case ThisCaptionButton.MinButton
+                                If (recMin.Contains(pt)) Then
+                                    DrawButton(ThisCaptionButton.MinButton, CForm.ThisCaptionButtonState.preesed)
+                                Else
+                                    DrawButton(ThisCaptionButton.MinButton, CForm.ThisCaptionButtonState.normal)
+                                End If
+                            Case ThisCaptionButton.RestoreButton
 
-                                        If inside Then
-                                            DrawButton(ThisCaptionButton.MaxButton, CForm.ThisCaptionButtonState.preesed)
-                                        Else
-                                            DrawButton(ThisCaptionButton.MaxButton, CForm.ThisCaptionButtonState.over)
-                                        End If
+                        End Select
 
-                                    Else
-                                        DrawButton(ThisCaptionButton.MaxButton, CForm.ThisCaptionButtonState.normal)
-                                    End If
-                                Case ThisCaptionButton.MinButton
-                                    If (recMin.Contains(pt)) Then
-                                        Dim inside As Boolean = True
-
-                                        If inside Then
-                                            DrawButton(ThisCaptionButton.MinButton, CForm.ThisCaptionButtonState.preesed)
-                                        Else
-                                            DrawButton(ThisCaptionButton.MinButton, CForm.ThisCaptionButtonState.over)
-                                        End If
-
-                                    Else
-                                        DrawButton(ThisCaptionButton.MinButton, CForm.ThisCaptionButtonState.normal)
-                                    End If
-                                Case ThisCaptionButton.RestoreButton
-
-                            End Select
-
-                    End Select
-                End If
-            End While
-        Finally
-        End Try
+                End Select
+            End If
+        End While
 
         Return inButton
     End Function
@@ -1159,7 +1130,6 @@ Public Class CForm
     End Sub
 
     Private Sub WmNcMouseMove(ByRef m As System.Windows.Forms.Message)
-        Dim screenPoint As New Point(m.LParam.ToInt32())
         Dim windowPoint As Point = Me.ScreenToWindow(New Point(m.LParam.ToInt32()))
 
         Me.OnNonClientMouseMove(New MouseEventArgs(MouseButtons.None, 0, windowPoint.X, windowPoint.Y, 0))
@@ -1576,8 +1546,7 @@ Public Class CForm
                 trackMouseEventInfo.dwFlags = TME_HOVER Or TME_LEAVE Or TME_NONCLIENT
                 trackMouseEventInfo.hwndTrack = Me.Handle
             End If
-            If Not TrackMouseEvent2(trackMouseEventInfo) Then
-            End If
+            TrackMouseEvent2(trackMouseEventInfo)
         End If
     End Sub
     Private Sub UnhookMouseEvent()

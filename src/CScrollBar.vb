@@ -212,8 +212,6 @@ Public Class CScrollBar
                     End If
 
                     ' 滑块
-                    thumbsize = psbi.dxyLineButton
-                    Dim scrollCtrl As ScrollBar = DirectCast(Control.FromHandle(_HwndMy), ScrollBar)
                     ' xyThumbTop and xyThumbBottom are offsets along the bar, relative to the bar
                     ' itself. Values 40 and 90 give a 50-pixel thumb starting 40 pixels in.
                     thumbsize = psbi.xyThumbBottom - psbi.xyThumbTop
@@ -288,8 +286,6 @@ Public Class CScrollBar
                     End If
 
                     ' 滑块
-                    thumbsize = psbi.dxyLineButton
-                    Dim scrollCtrl As ScrollBar = DirectCast(Control.FromHandle(_HwndMy), ScrollBar)
                     thumbsize = psbi.xyThumbBottom - psbi.xyThumbTop
 
                     ' X1 位置不同而已
@@ -337,9 +333,8 @@ Public Class CScrollBar
     Private Function ScreenToWindow(ByVal screenPoint As Drawing.Point) As Drawing.Point
         Dim windowRect As RECT
         GetWindowRect(_HwndMy, windowRect)
-        Dim windowPoint As New Drawing.Point(screenPoint.X - windowRect.left, _
+        Return New Drawing.Point(screenPoint.X - windowRect.left, _
                                 screenPoint.Y - windowRect.top)
-        Return windowPoint
     End Function
     ''' <summary>
     ''' Inverse of ScreenToWindow: (20,50) in that same window maps back to (320,250).
@@ -347,9 +342,8 @@ Public Class CScrollBar
     Private Function WindowToScreen(ByVal windowPoint As Drawing.Point) As Drawing.Point
         Dim windowRect As RECT
         GetWindowRect(_HwndMy, windowRect)
-        Dim screenPoint As New Drawing.Point(windowRect.left + windowPoint.X, _
+        Return New Drawing.Point(windowRect.left + windowPoint.X, _
                                         windowRect.top + windowPoint.Y)
-        Return screenPoint
     End Function
 
     ''' <summary>
