@@ -426,8 +426,6 @@ Public Class MyControlEngine
                 Dim xs As XmlSerializer = New XmlSerializer(GetType(CMySkin))
                 Dim myFileStream As FileStream = New FileStream(Me.strSkinFile, FileMode.Open)
                 Try
-                    clsMySkin = New CMySkin
-                    ' The freshly created CMySkin is immediately replaced by the deserialized one.
                     clsMySkin = CType(xs.Deserialize(myFileStream), CMySkin)
                 Finally
                     myFileStream.Close()
@@ -481,7 +479,6 @@ Public Class MyControlEngine
     ''' scanned only once per control type.
     ''' </summary>
     Public Sub Add(ByVal ControlType As ControlType, ByVal _HwndParent As IntPtr)
-        _HwndParent = _HwndParent
         If Me._OButton Is Nothing Then Me._OButton = New Dictionary(Of IntPtr, CButton)
         If Me._OCheckBox Is Nothing Then Me._OCheckBox = New Dictionary(Of IntPtr, CCheckBox)
         If Me._ORadioButton Is Nothing Then Me._ORadioButton = New Dictionary(Of IntPtr, CRadioButton)
@@ -524,18 +521,14 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OButton.Add(lstChildWindows(i), New CButton(lstChildWindows(i), Me.ButtonImage))
 
-                            If j Then
-                                Me._OButton.Add(lstChildWindows(i), New CButton(lstChildWindows(i), Me.ButtonImage))
+                            ' Buttons, check boxes and radio buttons also get a second wrapper
+                            ' through AddControl; the other types are registered only in their
+                            ' dictionary.
+                            Me.AddControl(sCntrName, lstChildWindows(i), Me.ButtonImage)
 
-                                ' Buttons, check boxes and radio buttons also get a second wrapper
-                                ' through AddControl; the other types are registered only in their
-                                ' dictionary.
-                                Me.AddControl(sCntrName, lstChildWindows(i), Me.ButtonImage)
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -547,15 +540,11 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OCheckBox.Add(lstChildWindows(i), New CCheckBox(lstChildWindows(i), Me.CheckBoxImage))
 
-                            If j Then
-                                Me._OCheckBox.Add(lstChildWindows(i), New CCheckBox(lstChildWindows(i), Me.CheckBoxImage))
+                            Me.AddControl(sCntrName, lstChildWindows(i), Me.CheckBoxImage)
 
-                                Me.AddControl(sCntrName, lstChildWindows(i), Me.CheckBoxImage)
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -567,15 +556,11 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._ORadioButton.Add(lstChildWindows(i), New CRadioButton(lstChildWindows(i), Me.RadioButtonImage))
 
-                            If j Then
-                                Me._ORadioButton.Add(lstChildWindows(i), New CRadioButton(lstChildWindows(i), Me.RadioButtonImage))
+                            Me.AddControl(sCntrName, lstChildWindows(i), Me.RadioButtonImage)
 
-                                Me.AddControl(sCntrName, lstChildWindows(i), Me.RadioButtonImage)
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -587,13 +572,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OTabControl.Add(lstChildWindows(i), New CTabControl(lstChildWindows(i), Me.TabControlImage, Me.TabPageImage))
 
-                            If j Then
-                                Me._OTabControl.Add(lstChildWindows(i), New CTabControl(lstChildWindows(i), Me.TabControlImage, Me.TabPageImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -605,13 +586,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OTabPage.Add(lstChildWindows(i), New CTabPage(lstChildWindows(i), Me.TabControlImage))
 
-                            If j Then
-                                Me._OTabPage.Add(lstChildWindows(i), New CTabPage(lstChildWindows(i), Me.TabControlImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -623,13 +600,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OComboBox.Add(lstChildWindows(i), New CComboBox(lstChildWindows(i), Me.ComboBoxImage, Me.ComboBoxArrowImage))
 
-                            If j Then
-                                Me._OComboBox.Add(lstChildWindows(i), New CComboBox(lstChildWindows(i), Me.ComboBoxImage, Me.ComboBoxArrowImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -641,13 +614,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OToolStripComboBoxControl.Add(lstChildWindows(i), New CToolStripComboBoxControl(lstChildWindows(i), Me.ComboBoxImage, Me.ComboBoxArrowImage))
 
-                            If j Then
-                                Me._OToolStripComboBoxControl.Add(lstChildWindows(i), New CToolStripComboBoxControl(lstChildWindows(i), Me.ComboBoxImage, Me.ComboBoxArrowImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -659,13 +628,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._ODateTimePicker.Add(lstChildWindows(i), New CDateTimePicker(lstChildWindows(i), Me.DateTimePickerImage, Me.DateTimePickerArrowImage))
 
-                            If j Then
-                                Me._ODateTimePicker.Add(lstChildWindows(i), New CDateTimePicker(lstChildWindows(i), Me.DateTimePickerImage, Me.DateTimePickerArrowImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -677,13 +642,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OProgressBar.Add(lstChildWindows(i), New CProgressBar(lstChildWindows(i), Me.ProgressBarImage, Me.ProgressBarChunkImage))
 
-                            If j Then
-                                Me._OProgressBar.Add(lstChildWindows(i), New CProgressBar(lstChildWindows(i), Me.ProgressBarImage, Me.ProgressBarChunkImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -695,13 +656,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OListView.Add(lstChildWindows(i), New CListView(lstChildWindows(i), Me.ListViewImage, Me.CheckBoxImage))
 
-                            If j Then
-                                Me._OListView.Add(lstChildWindows(i), New CListView(lstChildWindows(i), Me.ListViewImage, Me.CheckBoxImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -713,21 +670,17 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
-
-                            If j Then
-                                ' The dedicated spin images are used only when both exist along
-                                ' with ComboBoxImage. Otherwise the combo box arrow and body
-                                ' images are used. With neither set, the control is refreshed but
-                                ' not registered.
-                                If Not Me.NumericSpinDownImage Is Nothing And Not Me.NumericSpinUpImage Is Nothing And Not Me.ComboBoxImage Is Nothing Then
-                                    Me._ONumericUpDown.Add(lstChildWindows(i), New CNumericUpDown(lstChildWindows(i), Me.NumericSpinDownImage, Me.NumericSpinUpImage, Me.ComboBoxImage))
-                                ElseIf Not Me.ComboBoxImage Is Nothing And Not Me.ComboBoxArrowImage Is Nothing Then
-                                    Me._ONumericUpDown.Add(lstChildWindows(i), New CNumericUpDown(lstChildWindows(i), Me.ComboBoxArrowImage, Me.ComboBoxImage))
-                                End If
-
-                                Ctrl.Refresh()
+                            ' The dedicated spin images are used only when both exist along
+                            ' with ComboBoxImage. Otherwise the combo box arrow and body
+                            ' images are used. With neither set, the control is refreshed but
+                            ' not registered.
+                            If Not Me.NumericSpinDownImage Is Nothing And Not Me.NumericSpinUpImage Is Nothing And Not Me.ComboBoxImage Is Nothing Then
+                                Me._ONumericUpDown.Add(lstChildWindows(i), New CNumericUpDown(lstChildWindows(i), Me.NumericSpinDownImage, Me.NumericSpinUpImage, Me.ComboBoxImage))
+                            ElseIf Not Me.ComboBoxImage Is Nothing And Not Me.ComboBoxArrowImage Is Nothing Then
+                                Me._ONumericUpDown.Add(lstChildWindows(i), New CNumericUpDown(lstChildWindows(i), Me.ComboBoxArrowImage, Me.ComboBoxImage))
                             End If
+
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -739,13 +692,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OTreeView.Add(lstChildWindows(i), New CTreeView(lstChildWindows(i), Me.CheckBoxImage))
 
-                            If j Then
-                                Me._OTreeView.Add(lstChildWindows(i), New CTreeView(lstChildWindows(i), Me.CheckBoxImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -757,13 +706,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OMenuStrip.Add(lstChildWindows(i), New CMenuStrip(lstChildWindows(i), Me.ButtonImage))
 
-                            If j Then
-                                Me._OMenuStrip.Add(lstChildWindows(i), New CMenuStrip(lstChildWindows(i), Me.ButtonImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -775,13 +720,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._ODataGridView.Add(lstChildWindows(i), New CDataGridView(lstChildWindows(i), Me.ListViewImage))
 
-                            If j Then
-                                Me._ODataGridView.Add(lstChildWindows(i), New CDataGridView(lstChildWindows(i), Me.ListViewImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -793,13 +734,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OCheckedListBox.Add(lstChildWindows(i), New CCheckedListBox(lstChildWindows(i), Me.CheckBoxImage))
 
-                            If j Then
-                                Me._OCheckedListBox.Add(lstChildWindows(i), New CCheckedListBox(lstChildWindows(i), Me.CheckBoxImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -811,13 +748,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OToolStrip.Add(lstChildWindows(i), New CToolStrip(lstChildWindows(i), Me.ButtonImage))
 
-                            If j Then
-                                Me._OToolStrip.Add(lstChildWindows(i), New CToolStrip(lstChildWindows(i), Me.ButtonImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -829,32 +762,20 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            ' ScrollBar is abstract in Windows Forms, so the VScrollBar and
+                            ' HScrollBar names below are what match in practice, each
+                            ' registered with its own orientation.
+                            Me._OScrollBar.Add(lstChildWindows(i), New CScrollBar(lstChildWindows(i), Orientation.Vertical, Me.ScrollArrowImage, Me.ScrollThumbImage, Me.ScrollTrackImage))
 
-                            If j Then
-                                ' ScrollBar is abstract in Windows Forms, so the VScrollBar and
-                                ' HScrollBar names below are what match in practice, each
-                                ' registered with its own orientation.
-                                Me._OScrollBar.Add(lstChildWindows(i), New CScrollBar(lstChildWindows(i), Orientation.Vertical, Me.ScrollArrowImage, Me.ScrollThumbImage, Me.ScrollTrackImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         ElseIf sCntrName = "vscrollbar" Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OScrollBar.Add(lstChildWindows(i), New CScrollBar(lstChildWindows(i), Orientation.Vertical, Me.ScrollArrowImage, Me.ScrollThumbImage, Me.ScrollTrackImage))
 
-                            If j Then
-                                Me._OScrollBar.Add(lstChildWindows(i), New CScrollBar(lstChildWindows(i), Orientation.Vertical, Me.ScrollArrowImage, Me.ScrollThumbImage, Me.ScrollTrackImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         ElseIf sCntrName = "hscrollbar" Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OScrollBar.Add(lstChildWindows(i), New CScrollBar(lstChildWindows(i), Orientation.Horizontal, Me.ScrollArrowImage, Me.ScrollThumbImage, Me.ScrollTrackImage))
 
-                            If j Then
-                                Me._OScrollBar.Add(lstChildWindows(i), New CScrollBar(lstChildWindows(i), Orientation.Horizontal, Me.ScrollArrowImage, Me.ScrollThumbImage, Me.ScrollTrackImage))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -866,15 +787,11 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            ' Panels, group boxes and labels hold the StyleColor object, which
+                            ' ApplySkin later replaces.
+                            Me._OPanel.Add(lstChildWindows(i), New CPanel(lstChildWindows(i), Me.StyleColor))
 
-                            If j Then
-                                ' Panels, group boxes and labels hold the StyleColor object, which
-                                ' ApplySkin later replaces.
-                                Me._OPanel.Add(lstChildWindows(i), New CPanel(lstChildWindows(i), Me.StyleColor))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -886,13 +803,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OGroupBox.Add(lstChildWindows(i), New CGroupBox(lstChildWindows(i), Me.StyleColor))
 
-                            If j Then
-                                Me._OGroupBox.Add(lstChildWindows(i), New CGroupBox(lstChildWindows(i), Me.StyleColor))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -904,13 +817,9 @@ Public Class MyControlEngine
                         sCntrName = Ctrl.GetType.Name.ToLower
 
                         If sCntrName = ControlType.ToString.ToLower Then
-                            Dim j As Boolean = Not (Ctrl Is Nothing)
+                            Me._OLabel.Add(lstChildWindows(i), New CLabel(lstChildWindows(i), Me.StyleColor))
 
-                            If j Then
-                                Me._OLabel.Add(lstChildWindows(i), New CLabel(lstChildWindows(i), Me.StyleColor))
-
-                                Ctrl.Refresh()
-                            End If
+                            Ctrl.Refresh()
                         End If
                     End If
                 Next
@@ -2015,7 +1924,6 @@ Public Class MyControlEngine
     Private Sub WmNCLButtonDown(ByRef m As Message)
         Dim args As NonClientMouseEventArgs
         Dim clientPoint As System.Drawing.Point = Me.ScreenToWindow(New System.Drawing.Point(m.LParam.ToInt32()))
-        clientPoint = New System.Drawing.Point(clientPoint.X, clientPoint.Y)
         args = New NonClientMouseEventArgs(MouseButtons.Left, 1, clientPoint.X, clientPoint.Y, 0, m.WParam.ToInt32())
 
         Me.OnNonClientMouseDown(args)
@@ -2044,9 +1952,6 @@ Public Class MyControlEngine
     ''' repainted in place of the default caption.
     ''' </summary>
     Private Sub WmNCActivate(ByRef m As Message)
-        Dim hwnd As IntPtr = m.WParam
-        Dim eat As Boolean = hwnd.Equals(Me.msg_success)
-
         ' don't do default handler (which draws caption)
         Dim frm As Form = Control.FromHandle(m.HWnd)
         ' Handles with no managed Form behind them go to the base handler unchanged.
@@ -2221,9 +2126,7 @@ Public Class MyControlEngine
 
         DrawUtil.GetWindowRect(Me._HwndParent, rw)
 
-        Dim Point As Point = New Point(screenPoint.X - rw.left, screenPoint.Y - rw.top)
-
-        Return Point
+        Return New Point(screenPoint.X - rw.left, screenPoint.Y - rw.top)
     End Function
 
     ''' <summary>
@@ -2234,9 +2137,7 @@ Public Class MyControlEngine
 
         DrawUtil.GetWindowRect(Me._HwndParent, rw)
 
-        Dim Point As Point = New Point(rw.left + windowPoint.X, rw.top + windowPoint.Y)
-
-        Return Point
+        Return New Point(rw.left + windowPoint.X, rw.top + windowPoint.Y)
     End Function
 
     ''' <summary>
@@ -2866,9 +2767,7 @@ Public Class MyControlEngine
     ''' gives right 310 and bottom 220. Zero or negative sizes pass through unchanged.
     ''' </summary>
     Private Function calculateframesize(ByVal x As Integer, ByVal y As Integer, ByVal x2 As Integer, ByVal y2 As Integer) As DrawUtil.RECT
-        Dim r As DrawUtil.RECT = New DrawUtil.RECT(x, y, x + x2, y + y2)
-
-        Return r
+        Return New DrawUtil.RECT(x, y, x + x2, y + y2)
     End Function
 
     ''' <summary>
