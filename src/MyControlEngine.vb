@@ -1992,15 +1992,15 @@ Public Class MyControlEngine
     Protected Overridable Function OnNonClientAreaHitTest(ByVal p As Point) As Integer
         If Me.recCls.Contains(p) Then
             ' p is within the close button
-            Return 20 ' HTCLOSE
+            Return DrawUtil.HIT_CONSTANTS.HTCLOSE
 
         ElseIf Me.recMax.Contains(p) Then
             ' p is within the max button
-            Return 9 ' HTMAXBUTTON
+            Return DrawUtil.HIT_CONSTANTS.HTMAXBUTTON
 
         ElseIf Me.recMin.Contains(p) Then
             ' p is within the min button
-            Return 8 ' HTMINBUTTON
+            Return DrawUtil.HIT_CONSTANTS.HTMINBUTTON
         Else
             ' FromHandle must return a Form here, because the border style checks read it
             ' directly.
@@ -2095,14 +2095,14 @@ Public Class MyControlEngine
             ' The caption band matches the 30 px caption painted in OnNonClientAreaPaint, less the
             ' top border. Example: a 1 px border on a 400 px wide window gives (1, 1, 398, 29).
             If captionRect.Contains(p) Then
-                Return 2 ' HTCAPTION
+                Return DrawUtil.HIT_CONSTANTS.HTCAPTION
             End If
 
             ' not a window border part or a caption part
             ' so see if it is inside the overall window
             If (p.X > SystemInformation.BorderSize.Width AndAlso p.X < (r.Right - SystemInformation.BorderSize.Width)) AndAlso (p.Y < (r.Bottom - SystemInformation.BorderSize.Height)) Then
 
-                Return 1 ' HTCLIENT
+                Return DrawUtil.HIT_CONSTANTS.HTCLIENT
             End If
 
             ' must be elsewhere on the border
@@ -2151,20 +2151,20 @@ Public Class MyControlEngine
         End If
 
         Select Case args.HitTest
-            Case 20 ' HTCLOSE
+            Case DrawUtil.HIT_CONSTANTS.HTCLOSE
                 If Me.DepressButton(ThisCaptionButton.CloseButton) Then
                     DrawUtil.SendMessage(Me.Handle, &H112, 61536, 0) ' WM_SYSCOMMAND, SC_CLOSE
                 End If
 
                 ' don't do anything over the close button.
                 args.Handled = True
-            Case 8 ' HTMINBUTTON
+            Case DrawUtil.HIT_CONSTANTS.HTMINBUTTON
                 If Me.DepressButton(ThisCaptionButton.MinButton) Then
                     DrawUtil.SendMessage(Me.Handle, &H112, 61472, 0) ' WM_SYSCOMMAND, SC_MINIMIZE
                 End If
 
                 args.Handled = True
-            Case 9 ' HTMAXBUTTON
+            Case DrawUtil.HIT_CONSTANTS.HTMAXBUTTON
                 If Me.DepressButton(ThisCaptionButton.MaxButton) Then
                     ' SC_RESTORE or SC_MAXIMIZE
                     Dim lParamToSend As Integer = If((CType(Control.FromHandle(Me.Handle), Form).WindowState = FormWindowState.Maximized), 61728, 61488)
