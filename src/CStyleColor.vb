@@ -17,11 +17,7 @@ Public Class CStyleColor
         End Set
     End Property
 
-    ''' <summary>
-    ''' This is written as the WindowBKColor element even though the property is named
-    ''' Count_XmlSurrogate.
-    ''' </summary>
-    <XmlElement("WindowBKColor"), EditorBrowsable(EditorBrowsableState.Never), Browsable(False)> Public Property Count_XmlSurrogate() As String
+    <XmlElement("WindowBKColor"), EditorBrowsable(EditorBrowsableState.Never), Browsable(False)> Public Property WindowBKColor_XmlSurrogate() As String
         Get
             ' Color.Empty is not written. Other colours use invariant text, so they load the
             ' same on any locale.
