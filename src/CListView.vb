@@ -54,10 +54,6 @@ Public Class CListView
 
         Dim rectImg As Rectangle = Rectangle.FromLTRB(rectItem.left, rectItem.top, rectItem.right, rectItem.bottom)
 
-        ' are we draw down state ?
-        Dim ptCursor As Point = ScreenToWindow(Cursor.Position)
-        Dim ptClient As Point = New Point(ptCursor.X - myListView.ClientRectangle.X, ptCursor.Y - myListView.ClientRectangle.Y)
-
         ' Draw the header
         If (e.State And DrawItemState.Selected) Or (e.State And DrawItemState.Focus) Then
             Select Case myListView.Enabled
@@ -167,8 +163,7 @@ Public Class CListView
         ' Gets the window rectangle
         Dim rectWindow As New DrawUtil.RECT
         DrawUtil.GetWindowRect(Me.Handle, rectWindow)
-        Dim winPoint As New Point(screenPoint.X - rectWindow.left, screenPoint.Y - rectWindow.top)
-        Return winPoint
+        Return New Point(screenPoint.X - rectWindow.left, screenPoint.Y - rectWindow.top)
     End Function
 
     ' Draw Header

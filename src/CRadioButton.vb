@@ -27,7 +27,7 @@ Public Class CRadioButton
             _skin = skin
 
             Dim rb As RadioButton = DirectCast(Control.FromHandle(_HwndButton), RadioButton)
-            rb.GetType.GetProperty("FlatStyle", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public).SetValue(rb, FlatStyle.Flat, Reflection.BindingFlags.SetProperty, Nothing, Nothing, Nothing)
+            rb.FlatStyle = FlatStyle.Flat
             AddHandler rb.Paint, AddressOf Button_Paint
 
         End If

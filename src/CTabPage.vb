@@ -21,7 +21,6 @@ Public Class CTabPage
             Case 15
                 MyBase.WndProc(m)
                 Dim g As Graphics = Graphics.FromHwnd(m.HWnd)
-                Dim tabs As TabPage = CType(TabPage.FromHandle(m.HWnd), TabPage)
 
 
                 Dim windowRect As DrawUtil.RECT

@@ -15,8 +15,8 @@ Public Class CToolStrip
         _MSRENDER = New clsDisMainMenuRender(_skin)
         ' HwndMy must be the handle of an existing ToolStrip. Setting Renderer routes all its
         ' painting through _MSRENDER.
-        Dim tabs As ToolStrip = CType(ToolStrip.FromHandle(_HwndMy), ToolStrip)
-        tabs.Renderer = _MSRENDER
+        Dim strip As ToolStrip = CType(ToolStrip.FromHandle(_HwndMy), ToolStrip)
+        strip.Renderer = _MSRENDER
 
     End Sub
 
