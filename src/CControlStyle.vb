@@ -143,7 +143,7 @@ Public Class CFrameLeft
         Get
             ' The converter returns the encoded image file bytes. A null image writes no element.
             If Image IsNot Nothing Then
-                Dim c As TypeConverter = TypeDescriptor.GetConverter(Image.[GetType]())
+                Dim c As TypeConverter = TypeDescriptor.GetConverter(Image.GetType())
                 Return DirectCast(c.ConvertTo(Image, GetType(Byte())), Byte())
             Else
                 Return Nothing
@@ -272,7 +272,7 @@ Public Class CFrameRight
     Public Property Image_XmlSurrogate() As Byte()
         Get
             If Image IsNot Nothing Then
-                Dim c As TypeConverter = TypeDescriptor.GetConverter(Image.[GetType]())
+                Dim c As TypeConverter = TypeDescriptor.GetConverter(Image.GetType())
                 Return DirectCast(c.ConvertTo(Image, GetType(Byte())), Byte())
             Else
                 Return Nothing
@@ -396,7 +396,7 @@ Public Class CFrameCaption
     Public Property Image_XmlSurrogate() As Byte()
         Get
             If Image IsNot Nothing Then
-                Dim c As TypeConverter = TypeDescriptor.GetConverter(Image.[GetType]())
+                Dim c As TypeConverter = TypeDescriptor.GetConverter(Image.GetType())
                 Return DirectCast(c.ConvertTo(Image, GetType(Byte())), Byte())
             Else
                 Return Nothing
@@ -519,7 +519,7 @@ Public Class CFrameBottom
     Public Property Image_XmlSurrogate() As Byte()
         Get
             If Image IsNot Nothing Then
-                Dim c As TypeConverter = TypeDescriptor.GetConverter(Image.[GetType]())
+                Dim c As TypeConverter = TypeDescriptor.GetConverter(Image.GetType())
                 Return DirectCast(c.ConvertTo(Image, GetType(Byte())), Byte())
             Else
                 Return Nothing

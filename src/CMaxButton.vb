@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.Xml.Serialization
 Imports System.Drawing.Imaging
-Imports System.Data.SqlTypes
 
 ''' <summary>
 ''' Image settings saved to XML through surrogate properties.
@@ -45,7 +44,7 @@ Public Class CMaxButton
         Get
             ' Zero returns Nothing, so the attribute is omitted. A missing or empty attribute
             ' reads back as 0.
-            If (Me.Count <> CType(Nothing, Integer)) Then
+            If (Me.Count <> 0) Then
                 Dim tc As TypeConverter = TypeDescriptor.GetConverter(GetType(Integer))
                 Return tc.ConvertToInvariantString(Me.Count)
             End If
@@ -57,7 +56,7 @@ Public Class CMaxButton
                 Dim tc As TypeConverter = TypeDescriptor.GetConverter(GetType(Integer))
                 Me.Count = CType(tc.ConvertFromInvariantString(Value), Integer)
             Else
-                Me.Count = CType(Nothing, Integer)
+                Me.Count = 0
             End If
         End Set
     End Property

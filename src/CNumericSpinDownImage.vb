@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.Xml.Serialization
 Imports System.Drawing.Imaging
-Imports System.Data.SqlTypes
 
 ''' <summary>
 ''' Image settings saved to XML through surrogate properties.
@@ -45,7 +44,7 @@ Public Class CNumericSpinDownImage
         Get
             ' A Count of 0 returns Nothing and is left out of the XML. Missing or empty text reads
             ' back as 0.
-            If (Me.Count <> CType(Nothing, Integer)) Then
+            If (Me.Count <> 0) Then
                 Dim tc As TypeConverter = TypeDescriptor.GetConverter(GetType(Integer))
                 Return tc.ConvertToInvariantString(Me.Count)
             End If
@@ -57,7 +56,7 @@ Public Class CNumericSpinDownImage
                 Dim tc As TypeConverter = TypeDescriptor.GetConverter(GetType(Integer))
                 Me.Count = CType(tc.ConvertFromInvariantString(Value), Integer)
             Else
-                Me.Count = CType(Nothing, Integer)
+                Me.Count = 0
             End If
         End Set
     End Property

@@ -156,54 +156,54 @@ Public Class CNumericUpDown
 
         If ctl.Enabled = True Then
             '正常普通
-            DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R1)
-            DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, [Math].Min(_NumericSpinUpImage.Count, 4), _NumericSpinUpImage.stretchMargins, R1)
-            DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R2)
-            DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, [Math].Min(_NumericSpinDownImage.Count, 4), _NumericSpinDownImage.stretchMargins, R2)
+            DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R1)
+            DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, Math.Min(_NumericSpinUpImage.Count, 4), _NumericSpinUpImage.stretchMargins, R1)
+            DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R2)
+            DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, Math.Min(_NumericSpinDownImage.Count, 4), _NumericSpinDownImage.stretchMargins, R2)
 
             ' In each half the background image is drawn first and the arrow on top.
             Select Case m_state
                 Case State.normal
-                    DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R1)
-                    DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, [Math].Min(_NumericSpinUpImage.Count, 4), _NumericSpinUpImage.stretchMargins, R1)
-                    DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R2)
-                    DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, [Math].Min(_NumericSpinDownImage.Count, 4), _NumericSpinDownImage.stretchMargins, R2)
+                    DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R1)
+                    DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, Math.Min(_NumericSpinUpImage.Count, 4), _NumericSpinUpImage.stretchMargins, R1)
+                    DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R2)
+                    DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, Math.Min(_NumericSpinDownImage.Count, 4), _NumericSpinDownImage.stretchMargins, R2)
                 Case State.hover
                     ' Only the half under the cursor gets the hover image. The other half is
                     ' redrawn normal.
                     If R1.Contains(_MousePoint) Then
-                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 3), _ComboBoxImage.stretchMargins, R1)
-                        DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, [Math].Min(_NumericSpinUpImage.Count, 3), _NumericSpinUpImage.stretchMargins, R1)
-                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R2)
-                        DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, [Math].Min(_NumericSpinDownImage.Count, 4), _NumericSpinDownImage.stretchMargins, R2)
+                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 3), _ComboBoxImage.stretchMargins, R1)
+                        DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, Math.Min(_NumericSpinUpImage.Count, 3), _NumericSpinUpImage.stretchMargins, R1)
+                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R2)
+                        DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, Math.Min(_NumericSpinDownImage.Count, 4), _NumericSpinDownImage.stretchMargins, R2)
                     ElseIf R2.Contains(_MousePoint) Then
-                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R1)
-                        DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, [Math].Min(_NumericSpinUpImage.Count, 4), _NumericSpinUpImage.stretchMargins, R1)
-                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 3), _ComboBoxImage.stretchMargins, R2)
-                        DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, [Math].Min(_NumericSpinDownImage.Count, 3), _NumericSpinDownImage.stretchMargins, R2)
+                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R1)
+                        DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, Math.Min(_NumericSpinUpImage.Count, 4), _NumericSpinUpImage.stretchMargins, R1)
+                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 3), _ComboBoxImage.stretchMargins, R2)
+                        DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, Math.Min(_NumericSpinDownImage.Count, 3), _NumericSpinDownImage.stretchMargins, R2)
                     End If
                 Case State.preesed
                     ' Only the half under the cursor gets the pressed image.
                     If R1.Contains(_MousePoint) Then
-                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 2), _ComboBoxImage.stretchMargins, R1)
-                        DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, [Math].Min(_NumericSpinUpImage.Count, 2), _NumericSpinUpImage.stretchMargins, R1)
-                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R2)
-                        DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, [Math].Min(_NumericSpinDownImage.Count, 4), _NumericSpinDownImage.stretchMargins, R2)
+                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 2), _ComboBoxImage.stretchMargins, R1)
+                        DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, Math.Min(_NumericSpinUpImage.Count, 2), _NumericSpinUpImage.stretchMargins, R1)
+                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R2)
+                        DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, Math.Min(_NumericSpinDownImage.Count, 4), _NumericSpinDownImage.stretchMargins, R2)
 
                     ElseIf R2.Contains(_MousePoint) Then
-                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R1)
-                        DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, [Math].Min(_NumericSpinUpImage.Count, 4), _NumericSpinUpImage.stretchMargins, R1)
+                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 4), _ComboBoxImage.stretchMargins, R1)
+                        DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, Math.Min(_NumericSpinUpImage.Count, 4), _NumericSpinUpImage.stretchMargins, R1)
 
-                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 2), _ComboBoxImage.stretchMargins, R2)
-                        DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, [Math].Min(_NumericSpinDownImage.Count, 2), _NumericSpinDownImage.stretchMargins, R2)
+                        DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 2), _ComboBoxImage.stretchMargins, R2)
+                        DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, Math.Min(_NumericSpinDownImage.Count, 2), _NumericSpinDownImage.stretchMargins, R2)
                     End If
             End Select
         Else
             '不可选
-            DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 1), _ComboBoxImage.stretchMargins, R1)
-            DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, [Math].Min(_NumericSpinUpImage.Count, 1), _NumericSpinUpImage.stretchMargins, R1)
-            DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, [Math].Min(_ComboBoxImage.Count, 1), _ComboBoxImage.stretchMargins, R2)
-            DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, [Math].Min(_NumericSpinDownImage.Count, 1), _NumericSpinDownImage.stretchMargins, R2)
+            DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 1), _ComboBoxImage.stretchMargins, R1)
+            DrawUtil.DrawImage(e.Graphics, _NumericSpinUpImage.Image, _NumericSpinUpImage.Count, Math.Min(_NumericSpinUpImage.Count, 1), _NumericSpinUpImage.stretchMargins, R1)
+            DrawUtil.DrawImage(e.Graphics, _ComboBoxImage.Image, _ComboBoxImage.Count, Math.Min(_ComboBoxImage.Count, 1), _ComboBoxImage.stretchMargins, R2)
+            DrawUtil.DrawImage(e.Graphics, _NumericSpinDownImage.Image, _NumericSpinDownImage.Count, Math.Min(_NumericSpinDownImage.Count, 1), _NumericSpinDownImage.stretchMargins, R2)
         End If
 
     End Sub

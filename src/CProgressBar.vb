@@ -41,7 +41,7 @@ Public Class CProgressBar
                 g.DrawRectangle(SystemPens.ControlDarkDark, rec)
 
                 ' The background always uses index 1, limited to Count.
-                DrawUtil.DrawImage(g, _Skin.Image, _Skin.Count, [Math].Min(_Skin.Count, 1), _Skin.stretchMargins, rec)
+                DrawUtil.DrawImage(g, _Skin.Image, _Skin.Count, Math.Min(_Skin.Count, 1), _Skin.stretchMargins, rec)
 
                 '计算长度
                 Dim PrBar As ProgressBar = CType(Control.FromHandle(m.HWnd), ProgressBar)
@@ -54,10 +54,10 @@ Public Class CProgressBar
                 ' Value 0 draws no chunk. Otherwise the chunk starts 1 pixel inside the border and
                 ' is 2 pixels shorter than rec.
                 If PrBar.Value > 0 And PrBar.Value < PrBar.Maximum Then
-                    DrawUtil.DrawImage(g, _SkinChunk.Image, _SkinChunk.Count, [Math].Min(_SkinChunk.Count, 1), _SkinChunk.stretchMargins, _
+                    DrawUtil.DrawImage(g, _SkinChunk.Image, _SkinChunk.Count, Math.Min(_SkinChunk.Count, 1), _SkinChunk.stretchMargins, _
         New Rectangle(rec.X + 1, rec.Y + 1, Convert.ToInt32(sW), rec.Height - 2))
                 ElseIf PrBar.Value = PrBar.Maximum Then
-                    DrawUtil.DrawImage(g, _SkinChunk.Image, _SkinChunk.Count, [Math].Min(_SkinChunk.Count, 1), _SkinChunk.stretchMargins, _
+                    DrawUtil.DrawImage(g, _SkinChunk.Image, _SkinChunk.Count, Math.Min(_SkinChunk.Count, 1), _SkinChunk.stretchMargins, _
         New Rectangle(rec.X + 1, rec.Y + 1, Convert.ToInt32(sW), rec.Height - 2))
                 End If
                 g.Dispose()
