@@ -848,7 +848,6 @@ Public Class CForm
     Protected Overridable Function DepressButton(ByVal btn As ThisCaptionButton) As Boolean
         Dim inButton As Boolean = False
         Dim fMouseUp As Boolean
-        Dim frm As Form = CType(Control.FromHandle(_HwndParent), Form)
 
         fMouseUp = False
         While (fMouseUp = False)
@@ -1261,8 +1260,6 @@ Public Class CForm
         DrawUtil.DrawImage(e.Graphics, Me.FrameRight.Image, Me.FrameRight.Count, Math.Min(Me.FrameRight.Count, 1), Me.FrameRight.stretchMargins, _
                         New Rectangle(rc.Right - 3, rc.Top + 30, 3, rc.Height - 30))
 
-        Dim szCaptionButton As Size = SystemInformation.CaptionButtonSize
-
         If (frm IsNot Nothing) Then
             If (Not frm.ControlBox) Then
                 ' Each button is one frame of a horizontal strip, so its width is
@@ -1473,8 +1470,6 @@ Public Class CForm
         Dim ico As Icon = Icon.FromHandle(hIcon)
 
         Dim textrect As New Rectangle()
-
-        Dim frm As Form = CType(Control.FromHandle(Me._HwndParent), Form)
 
         Dim textOffsetY As Integer
 
