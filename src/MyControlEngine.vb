@@ -2241,8 +2241,6 @@ Public Class MyControlEngine
         Dim mouseUp As Boolean = False
         Dim mouseOver As Boolean = False
 
-        Dim frm As Form = Control.FromHandle(Me._HwndParent)
-
         ' The only exit is taking a left-button release from the queue. When no message is
         ' pending, PeekMessage returns at once and the loop runs again.
         Do
@@ -2556,7 +2554,6 @@ Public Class MyControlEngine
         DrawUtil.DrawImage(e.Graphics, Me.FrameRight.Image, Me.FrameRight.Count, Math.Min(Me.FrameRight.Count, 1), Me.FrameRight.stretchMargins, New Rectangle(frameBounds.Right - 3, frameBounds.Top + 30, 3, frameBounds.Height - 30))
 
 
-        Dim ButtonSize As Size = SystemInformation.CaptionButtonSize
         If Not form Is Nothing Then
 
             ' Without a control box all three rectangles get zero width and height. Contains never
@@ -2747,7 +2744,6 @@ Public Class MyControlEngine
             .LineAlignment = StringAlignment.Center
         End With
 
-        Dim frm As Form = Control.FromHandle(Me._HwndParent)
         Dim brush As Brush = New SolidBrush(SystemColors.ActiveCaptionText)
 
         ' draw the window title, read from the window, which also serves one that no Form
@@ -2919,9 +2915,9 @@ Public Class MyControlEngine
         Private Function scaleColorPct(ByVal c As Color, ByVal pct As Integer) As System.Drawing.Color
             Dim pctFloat As Double = pct / 100
 
-            Dim r As Byte = valueInLimitsByte(CInt(CDbl(c.R) * pctFloat), 0, Byte.MaxValue)
-            Dim g As Byte = valueInLimitsByte(CInt(CDbl(c.G) * pctFloat), 0, Byte.MaxValue)
-            Dim b As Byte = valueInLimitsByte(CInt(CDbl(c.B) * pctFloat), 0, Byte.MaxValue)
+            Dim r As Byte = valueInLimitsByte(CInt(c.R * pctFloat), 0, Byte.MaxValue)
+            Dim g As Byte = valueInLimitsByte(CInt(c.G * pctFloat), 0, Byte.MaxValue)
+            Dim b As Byte = valueInLimitsByte(CInt(c.B * pctFloat), 0, Byte.MaxValue)
 
             Return Color.FromArgb(c.A, r, g, b)
         End Function
@@ -2984,83 +2980,51 @@ Public Class MyControlEngine
                         color1 = scaleColorPct(m_color1, 80)
                         color2 = scaleColorPct(m_color2, 80)
                         colorMid = scaleColorPct(m_colorMid, 80)
-                        Dim scaledColors() As Color = {color1, colorMid, color2}
-                        baseColors = scaledColors
+                        baseColors = New Color() {color1, colorMid, color2}
                     ElseIf e.Item.Selected Then
                         color1 = scaleColorPct(m_color1, 120)
                         color2 = scaleColorPct(m_color2, 120)
                         colorMid = scaleColorPct(m_colorMid, 120)
-                        Dim scaledColors() As Color = {color1, colorMid, color2}
-                        baseColors = scaledColors
+                        baseColors = New Color() {color1, colorMid, color2}
                     Else
                         color1 = e.Item.BackColor
                         color2 = e.Item.BackColor
-                        Dim scaledColors As Color() = {color1, color1, color2}
-                        baseColors = scaledColors
+                        baseColors = New Color() {color1, color1, color2}
                     End If
                     ' InterpolationColors replaces the two end colors given to the brush
                     ' constructor, with the colors placed at 0, 0.5 and 1.
                     cb.Colors = baseColors
 
-                    Dim lgBrush As New LinearGradientBrush(buttonBounds, color1, color2, (If(e.ToolStrip.Orientation = Orientation.Vertical, LinearGradientMode.Vertical, LinearGradientMode.Horizontal)))
-                    Try
+                    Using lgBrush As New LinearGradientBrush(buttonBounds, color1, color2, (If(e.ToolStrip.Orientation = Orientation.Vertical, LinearGradientMode.Vertical, LinearGradientMode.Horizontal)))
                         lgBrush.InterpolationColors = cb
                         e.Graphics.FillRectangle(lgBrush, buttonBounds)
-
-                    Finally
-                        If Not lgBrush Is Nothing Then
-                            lgBrush.Dispose()
-                        End If
-                    End Try
+                    End Using
                 Else
 
                     ' otherwise, a very light gradient over the item's own back color
-                    Dim color0 As Color = e.Item.BackColor
-
-
-                    Dim sb As SolidBrush = New SolidBrush(color0)
-                    Try
+                    Using sb As New SolidBrush(e.Item.BackColor)
                         e.Graphics.FillRectangle(sb, buttonBounds)
-
-                    Finally
-                        If Not sb Is Nothing Then
-                            sb.Dispose()
-                        End If
-                    End Try
+                    End Using
 
 
                     Dim color1 As Color, color2 As Color, colorMid As Color
                     color1 = scaleColorPct(m_color1, 150)
                     color2 = scaleColorPct(m_color2, 150)
                     colorMid = scaleColorPct(m_colorMid, 150)
-                    Dim scaledColors As Color() = {color1, colorMid, color2}
-                    baseColors = scaledColors
+                    baseColors = New Color() {color1, colorMid, color2}
 
                     cb.Colors = baseColors
 
 
-                    Dim lgBrush As New LinearGradientBrush(buttonBounds, color1, color2, (If(e.ToolStrip.Orientation = Orientation.Vertical, LinearGradientMode.Vertical, LinearGradientMode.Horizontal)))
-                    Try
+                    Using lgBrush As New LinearGradientBrush(buttonBounds, color1, color2, (If(e.ToolStrip.Orientation = Orientation.Vertical, LinearGradientMode.Vertical, LinearGradientMode.Horizontal)))
                         lgBrush.InterpolationColors = cb
                         e.Graphics.FillRectangle(lgBrush, buttonBounds)
-
-                    Finally
-                        If Not lgBrush Is Nothing Then
-                            lgBrush.Dispose()
-                        End If
-                    End Try
+                    End Using
                 End If
 
-                Dim pen As Pen = New Pen(m_colorMid)
-
-                Try
+                Using pen As New Pen(m_colorMid)
                     e.Graphics.DrawRectangle(pen, buttonBounds)
-
-                Finally
-                    If Not pen Is Nothing Then
-                        pen.Dispose()
-                    End If
-                End Try
+                End Using
 
             End If
 
