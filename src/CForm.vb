@@ -550,8 +550,8 @@ Public Class CForm
     ''' PostMessage queues the command, so closing or minimising happens after the current message
     ''' returns.
     ''' </summary>
-    Private Sub windowMessage(ByVal POST_MESSAGES As Integer)
-        PostMessage(Me._HwndParent, WM_SYSCOMMAND, POST_MESSAGES, IntPtr.Zero)
+    Private Sub windowMessage(ByVal sysCommand As Integer)
+        PostMessage(Me._HwndParent, WM_SYSCOMMAND, sysCommand, IntPtr.Zero)
     End Sub
 
     ''' <param name="p">
@@ -1392,12 +1392,12 @@ Public Class CForm
     Protected Sub DrawIcon(ByVal g As Graphics, ByVal hWnd As IntPtr, ByVal bounds As Rectangle)
         ' The icon sits 6 px in from the left and 8 px down. recIcon is updated here for the
         ' HTSYSMENU hit test.
-        Dim bounds1 As New Rectangle(bounds.Left + 6, bounds.Top + 8, _
+        Dim iconBounds As New Rectangle(bounds.Left + 6, bounds.Top + 8, _
           SystemInformation.SmallIconSize.Width, SystemInformation.SmallIconSize.Height)
 
-        If Me.recIcon <> bounds1 Then
+        If Me.recIcon <> iconBounds Then
 
-            Me.recIcon = bounds1
+            Me.recIcon = iconBounds
 
         End If
 
@@ -1423,17 +1423,17 @@ Public Class CForm
 
         If ico IsNot Nothing Then
 
-            g.DrawIcon(ico, bounds1)
+            g.DrawIcon(ico, iconBounds)
 
         End If
 
     End Sub
     Protected Sub DrawTitle(ByVal g As Graphics, ByVal bounds As Rectangle)
-        Dim bounds1 As New Rectangle(bounds.Left + 6, bounds.Top + 8, SystemInformation.SmallIconSize.Width, SystemInformation.SmallIconSize.Height)
+        Dim iconBounds As New Rectangle(bounds.Left + 6, bounds.Top + 8, SystemInformation.SmallIconSize.Width, SystemInformation.SmallIconSize.Height)
 
 
-        If Me.recIcon <> bounds1 Then
-            Me.recIcon = bounds1
+        If Me.recIcon <> iconBounds Then
+            Me.recIcon = iconBounds
         End If
 
         Dim hIcon As IntPtr = IntPtr.Zero

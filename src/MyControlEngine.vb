@@ -280,7 +280,7 @@ Public Class MyControlEngine
 
             Dim OCForm As New CForm(_HwndParent, False)
 
-            Dim frA As Form = Control.FromHandle(_HwndParent)
+            Dim mdiParent As Form = Control.FromHandle(_HwndParent)
             With OCForm
                 .CloseButton = Me.CloseButton
                 .FrameBottom = Me.FrameBottom
@@ -296,10 +296,10 @@ Public Class MyControlEngine
             Me._OForm.Add(_HwndParent, OCForm)
             MySkinControl(_HwndParent)
 
-            If Not frA Is Nothing Then
+            If Not mdiParent Is Nothing Then
                 ' This line is reached only for a new handle, so the event is hooked once per MDI
                 ' parent.
-                AddHandler frA.MdiChildActivate, AddressOf MdiChildActived
+                AddHandler mdiParent.MdiChildActivate, AddressOf MdiChildActived
             End If
         End If
     End Sub
@@ -309,14 +309,14 @@ Public Class MyControlEngine
     ''' a child that gets a new handle is treated as a new child.
     ''' </summary>
     Private Sub MdiChildActived(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim frtemp As Form = sender
-        If Not frtemp.ActiveMdiChild Is Nothing Then
-            Dim fr = frtemp.ActiveMdiChild.Handle
+        Dim mdiParent As Form = sender
+        If Not mdiParent.ActiveMdiChild Is Nothing Then
+            Dim childHandle = mdiParent.ActiveMdiChild.Handle
             If Me._OFormMdi Is Nothing Then Me._OFormMdi = New Dictionary(Of IntPtr, CForm)
 
-            If Not Me._OFormMdi.ContainsKey(fr) Then
+            If Not Me._OFormMdi.ContainsKey(childHandle) Then
 
-                Dim OCForm As New CForm(fr, False)
+                Dim OCForm As New CForm(childHandle, False)
 
                 With OCForm
                     .CloseButton = Me.CloseButton
@@ -330,8 +330,8 @@ Public Class MyControlEngine
                     .StyleColor = Me.StyleColor
                 End With
                 OCForm.SkinWindow()
-                Me._OFormMdi.Add(fr, OCForm)
-                Me.MySkinControl(fr)
+                Me._OFormMdi.Add(childHandle, OCForm)
+                Me.MySkinControl(childHandle)
             End If
         End If
 
@@ -1980,8 +1980,8 @@ Public Class MyControlEngine
     End Sub
 
 
-    Private Sub windowMessage(ByVal POST_MESSAGES As Integer)
-        DrawUtil.PostMessage(Me._HwndParent, &H112, POST_MESSAGES, 0) ' WM_SYSCOMMAND
+    Private Sub windowMessage(ByVal sysCommand As Integer)
+        DrawUtil.PostMessage(Me._HwndParent, &H112, sysCommand, 0) ' WM_SYSCOMMAND
     End Sub
 
     ''' <summary>
