@@ -155,17 +155,6 @@ Public Class CListView
         End If
     End Sub
 
-    ''' <summary>
-    ''' Returns a point relative to the window's outer top left corner, which includes the border.
-    ''' For example, screen (300, 200) with the window at (250, 180) gives (50, 20).
-    ''' </summary>
-    Private Function ScreenToWindow(ByVal screenPoint As Point) As Point
-        ' Gets the window rectangle
-        Dim rectWindow As New DrawUtil.RECT
-        DrawUtil.GetWindowRect(Me.Handle, rectWindow)
-        Return New Point(screenPoint.X - rectWindow.left, screenPoint.Y - rectWindow.top)
-    End Function
-
     ' Draw Header
     Private Sub DrawHeader()
         Dim myLv As ListView = Control.FromHandle(Me._HwndMy)
